@@ -1,0 +1,17 @@
+namespace EvreRen.OPC.Client.XMLDA.Proxy {
+    using System.Xml.Serialization;
+
+    /// <remarks/>
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://opcfoundation.org/webservices/XMLDA/1.0/")]
+    public enum browseFilter {
+        
+        /// <remarks/>
+        all,
+        
+        /// <remarks/>
+        branch,
+        
+        /// <remarks/>
+        item,
+    }
+}

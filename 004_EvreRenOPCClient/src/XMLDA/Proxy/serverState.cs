@@ -1,0 +1,26 @@
+namespace EvreRen.OPC.Client.XMLDA.Proxy {
+    using System.Xml.Serialization;
+
+    /// <remarks/>
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://opcfoundation.org/webservices/XMLDA/1.0/")]
+    public enum serverState {
+        
+        /// <remarks/>
+        running,
+        
+        /// <remarks/>
+        failed,
+        
+        /// <remarks/>
+        noConfig,
+        
+        /// <remarks/>
+        suspended,
+        
+        /// <remarks/>
+        test,
+        
+        /// <remarks/>
+        commFault,
+    }
+}
