@@ -1,13 +1,14 @@
 #!/usr/bin/env bash
 # Builds the solution and runs every test assembly under Mono; the last line is "N passed, N failed".
-# The stand-ins the tests need (Xvfb with openbox, the SQL Server stand-in) are started by .ci/run.
+# Tests run from the repository root, the working directory the stand-ins and programs share (C:\x paths
+# land in ./C:/x under Mono). The stand-ins the tests need (Xvfb with openbox, the SQL Server stand-in) are started by .ci/run.
 set -u
 cd "$(dirname "$0")/.."
 dotnet build BioCommand.slnx -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 passed=0; failed=0
 for dll in Tests/*/bin/Debug/net48/*.Tests.dll; do
-  out=$(cd "$(dirname "$dll")" && MONO_IOMAP=all mono "$runner" "$(basename "$dll")" -noshadow -noappdomain 2>&1)
+  out=$(MONO_IOMAP=all mono "$runner" "$dll" -noshadow -noappdomain 2>&1)
   echo "$out"
   line=$(echo "$out" | grep -E '^ *[^ ]+ +Total: [0-9]+' | tail -1)
   if [ -z "$line" ]; then failed=$((failed+1)); continue; fi
