@@ -445,7 +445,7 @@ namespace DbSetup
                             EscapeSqlValue(alarm.LoopID),
                             "' , '",
                             EscapeSqlValue(alarm.Type),
-                            "' , @LoLoLim , @LoLim ,@HiLim , @HiHiLim , '",
+                            "' , @LoLoLim , @LoLim ,@HiHiLim , @HiLim , '",
                             EscapeSqlValue(alarm.LoShutDownList),
                             "' , '",
                             EscapeSqlValue(alarm.HiShutDownList),
@@ -472,7 +472,7 @@ namespace DbSetup
                             EscapeSqlValue(alarm.LoopID),
                             "' , '",
                             EscapeSqlValue(alarm.Type),
-                            "' , @LoLoLim , @LoLim ,@HiLim , @HiHiLim , '",
+                            "' , @LoLoLim , @LoLim ,@HiHiLim , @HiLim , '",
                             EscapeSqlValue(alarm.LoShutDownList),
                             "' , '",
                             EscapeSqlValue(alarm.HiShutDownList),
@@ -488,10 +488,10 @@ namespace DbSetup
                                 });
                             }
                             command.CommandText = insertstr;
-                            // The SQL text lists the limits as LoLo, Lo, Hi, HiHi, but they are
-                            // added here as LoLo, Lo, HiHi, Hi. SqlClient binds parameters by
-                            // name, so the SQL order does not matter. The indexes below, however,
-                            // follow this add order: 2 is @HiHiLim and 3 is @HiLim.
+                            // The SQL text lists the limits in the table's column order LoLo, Lo,
+                            // HiHi, Hi, as the list insert and the reader do. SqlClient binds
+                            // parameters by name. The indexes below follow this add order: 2 is
+                            // @HiHiLim and 3 is @HiLim.
                             command.Parameters.Add(new SqlParameter("@LoLoLim", alarm.LoLoLim));
                             command.Parameters.Add(new SqlParameter("@LoLim", alarm.LoLim));
                             command.Parameters.Add(new SqlParameter("@HiHiLim", alarm.HiHiLim));

@@ -543,7 +543,7 @@ namespace DbSetup
                                            TextParameter(textValues, connection.BatchName) +
                                            @" , " + TextParameter(textValues, connection.Description) + @" , " +
                                            TextParameter(textValues, connection.RecipeID) + @", @DataLogInterval" + value + @" ," +
-                                           TextParameter(textValues, connection.Owner) + @" , " + TextParameter(textValues, connection.DateTime) + @" , '' , " + TextParameter(textValues, connection.DisplayDecimalHours) +
+                                           TextParameter(textValues, connection.Owner) + @" , " + TextParameter(textValues, connection.DateTime) + @" , " + TextParameter(textValues, connection.DisplayDecimalHours) +
                                            @" , " + TextParameter(textValues, connection.FolderID) + @") ";
                             toAdd.CommandText = insertString;
                             // DataLogInterval is the only typed column here, at index value.

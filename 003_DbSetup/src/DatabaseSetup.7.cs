@@ -495,10 +495,9 @@ namespace DbSetup
                     {
                         if ((decimal)dr[0] == eft.EFTID)
                         {
-                            dr[1] = eft.EFTID;                        
-                            dr[2] = eft.StartTime;                          
-                            dr[3] = eft.EndTime;
-                            dr[4] = eft.Assumed;
+                            dr[1] = eft.StartTime;                          
+                            dr[2] = eft.EndTime;
+                            dr[3] = eft.Assumed;
                             sqlInformation.NumberofRowsEffected += dataAdapter.Update(dataTable);
                         }
                     }

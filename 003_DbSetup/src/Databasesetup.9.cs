@@ -48,7 +48,9 @@ namespace DbSetup
             StaticVariables,
             RunningBatches,
             UserDefinedEventLog,
-            BCVersion
+            BCVersion,
+            UDEvents,
+            BatchInfo
         }
         #endregion
 
