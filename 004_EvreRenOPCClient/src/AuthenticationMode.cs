@@ -29,6 +29,16 @@ namespace EvreRen.OPC.Client
         /// <summary>
         ///     Not supported yet.
         /// </summary>
-        JWT
+        JWT,
+
+        /// <summary>
+        ///     UserName under the name 005 uses.
+        /// </summary>
+        UsernameAndPassword = UserName,
+
+        /// <summary>
+        ///     UserName under the name 006 uses.
+        /// </summary>
+        UserNamePassword = UserName
     }
 }

@@ -21,7 +21,7 @@ namespace EvreRen.OPC.Client
     /// trigger itself, so after Start the whole Idle, Subscribe, Poll cycle runs as nested
     /// transitions on the task started there, until Stop leads to Exit.
     /// </summary>
-    public class Subscription : ISubscription
+    public class Subscription : SubscriptionBase, ISubscription
     {
         #region Local types
         public enum State

@@ -18,6 +18,12 @@ namespace EvreRen.Common
         App = 7,
         Device = 8,
         Process = 9,
+        Field = 10,
+        IO = 11,
+        System = 12,
+        CyvaVexEvent = 13,
+        /// <summary>No origin: the same value as Unknown.</summary>
+        None = Unknown,
     }
 
     #endregion
@@ -31,6 +37,10 @@ namespace EvreRen.Common
         Warning = 2,
         Error = 3,
         Fatal = 4,
+        SystemInformation = 5,
+        SystemError = 6,
+        /// <summary>The same level as Info.</summary>
+        Information = Info,
     }
 
     #endregion
@@ -45,7 +55,17 @@ namespace EvreRen.Common
         Single = 1,
         Coming = 2,
         Going = 3,
-        Cyclic = 4
+        Cyclic = 4,
+        Info = 5,
+        Status = 6,
+        State = 7,
+        Error = 8,
+        Execute = 9,
+        Generic = 10,
+        Broken = 11,
+        Diagnositics = 12,
+        ProcessAlarm = 13,
+        ProcessStatus = 14
     }
 
     #endregion

@@ -864,6 +864,24 @@ namespace EvreRen.OPC.Client.UA
         /// <param name="thinOut"></param>
         protected virtual void LoadHistory(IVariable variable, DateTime? timeStampStart, DateTime? timeStampEnd, bool thinOut)
         {
+            try
+            {
+                var dataValues = ReadHistoryRaw(variable.RelativeUrl, false, false, timeStampStart, timeStampEnd, null);
+                if (dataValues != null && dataValues.Count > 0)
+                {
+                    variable.SetHistory(new History
+                    {
+                        Values = dataValues.Select(dataValue => Convert.ToDouble(dataValue.Value)).ToArray(),
+                        Timestamps = dataValues.Select(dataValue => dataValue.SourceTimestamp).ToArray()
+                    });
+                    return;
+                }
+            }
+            catch (Exception exception)
+            {
+                Logger.Error($"LoadHistory '{ClientRequestHandle}' '{variable.RelativeUrl}' exception, '{exception.Message}'");
+            }
+
             variable.SetHistory(null);
         }
 
@@ -1347,6 +1365,7 @@ namespace EvreRen.OPC.Client.UA
             catch (Exception exception)
             {
                 Logger.Error($"CreateSession, client:'{ClientRequestHandle}', exception:'{exception.Message}'");
+                ErrorMessage = exception.Message;
             }
 
             return false;

@@ -530,7 +530,7 @@ namespace EvreRen.OPC.Client.XMLDA
     /// </summary>
     public void Read(string[] names, out List<ItemData> values, bool suppressError = false)
     {
-      Read(names, out var itemValues, suppressError);
+      Read(names, out List<ItemValue> itemValues, suppressError);
       values = itemValues.Select(value =>
       {
         var quality = QualityType.good;
@@ -597,7 +597,7 @@ namespace EvreRen.OPC.Client.XMLDA
       {
         var array = variables?.Select(variable => variable.RelativeUrl).ToArray() ??
                     Variables.Values.Select(variable => variable.RelativeUrl).ToArray();
-        Read(array, out var itemData);
+        Read(array, out List<ItemData> itemData);
         foreach (var data in itemData)
         {
           var variable = Variables[data.Name];
@@ -914,7 +914,7 @@ namespace EvreRen.OPC.Client.XMLDA
 
     public void ReadValues(string[] names, out object[] values)
     {
-      Read(names, out var itemData);
+      Read(names, out List<ItemData> itemData);
       values = itemData.Select(i => i.Value).ToArray();
     }
 
