@@ -395,22 +395,48 @@ namespace ServiceReference1
     public class GetPropertiesResponse1 { [MessageBodyMember(Namespace = Xmlda.Ns, Order = 0)] public GetPropertiesResponse GetPropertiesResponse; }
 
     /// <summary>
-    ///     The WCF client of the XML-DA service: each call wraps its body in the operation's request message.
+    ///     The operations of <see cref="Service" /> in their synchronous form, which the WCF client calls: Mono's WCF
+    ///     client gives no task for a Task-returning operation.
     /// </summary>
-    public class ServiceClient : ClientBase<Service>, Service
+    [ServiceContract(Namespace = Xmlda.Ns, ConfigurationName = "ServiceReference1.ServiceSync")]
+    public interface ServiceSync
+    {
+        [OperationContract(Action = Xmlda.Ns + "GetStatus", ReplyAction = "*"), XmlSerializerFormat(SupportFaults = true)]
+        GetStatusResponse1 GetStatus(GetStatusRequest request);
+        [OperationContract(Action = Xmlda.Ns + "Read", ReplyAction = "*"), XmlSerializerFormat(SupportFaults = true)]
+        ReadResponse1 Read(ReadRequest request);
+        [OperationContract(Action = Xmlda.Ns + "Write", ReplyAction = "*"), XmlSerializerFormat(SupportFaults = true)]
+        WriteResponse1 Write(WriteRequest request);
+        [OperationContract(Action = Xmlda.Ns + "Subscribe", ReplyAction = "*"), XmlSerializerFormat(SupportFaults = true)]
+        SubscribeResponse1 Subscribe(SubscribeRequest request);
+        [OperationContract(Action = Xmlda.Ns + "SubscriptionPolledRefresh", ReplyAction = "*"), XmlSerializerFormat(SupportFaults = true)]
+        SubscriptionPolledRefreshResponse1 SubscriptionPolledRefresh(SubscriptionPolledRefreshRequest request);
+        [OperationContract(Action = Xmlda.Ns + "SubscriptionCancel", ReplyAction = "*"), XmlSerializerFormat(SupportFaults = true)]
+        SubscriptionCancelResponse1 SubscriptionCancel(SubscriptionCancelRequest request);
+        [OperationContract(Action = Xmlda.Ns + "Browse", ReplyAction = "*"), XmlSerializerFormat(SupportFaults = true)]
+        BrowseResponse1 Browse(BrowseRequest request);
+        [OperationContract(Action = Xmlda.Ns + "GetProperties", ReplyAction = "*"), XmlSerializerFormat(SupportFaults = true)]
+        GetPropertiesResponse1 GetProperties(GetPropertiesRequest request);
+    }
+
+    /// <summary>
+    ///     The WCF client of the XML-DA service: each call wraps its body in the operation's request message and runs
+    ///     the synchronous operation on a task.
+    /// </summary>
+    public class ServiceClient : ClientBase<ServiceSync>, Service
     {
         public ServiceClient(Binding binding, EndpointAddress remoteAddress) : base(binding, remoteAddress)
         {
         }
 
-        public Task<GetStatusResponse1> GetStatusAsync(GetStatusRequest request) => Channel.GetStatusAsync(request);
-        public Task<ReadResponse1> ReadAsync(ReadRequest request) => Channel.ReadAsync(request);
-        public Task<WriteResponse1> WriteAsync(WriteRequest request) => Channel.WriteAsync(request);
-        public Task<SubscribeResponse1> SubscribeAsync(SubscribeRequest request) => Channel.SubscribeAsync(request);
-        public Task<SubscriptionPolledRefreshResponse1> SubscriptionPolledRefreshAsync(SubscriptionPolledRefreshRequest request) => Channel.SubscriptionPolledRefreshAsync(request);
-        public Task<SubscriptionCancelResponse1> SubscriptionCancelAsync(SubscriptionCancelRequest request) => Channel.SubscriptionCancelAsync(request);
-        public Task<BrowseResponse1> BrowseAsync(BrowseRequest request) => Channel.BrowseAsync(request);
-        public Task<GetPropertiesResponse1> GetPropertiesAsync(GetPropertiesRequest request) => Channel.GetPropertiesAsync(request);
+        public Task<GetStatusResponse1> GetStatusAsync(GetStatusRequest request) => Task.Run(() => Channel.GetStatus(request));
+        public Task<ReadResponse1> ReadAsync(ReadRequest request) => Task.Run(() => Channel.Read(request));
+        public Task<WriteResponse1> WriteAsync(WriteRequest request) => Task.Run(() => Channel.Write(request));
+        public Task<SubscribeResponse1> SubscribeAsync(SubscribeRequest request) => Task.Run(() => Channel.Subscribe(request));
+        public Task<SubscriptionPolledRefreshResponse1> SubscriptionPolledRefreshAsync(SubscriptionPolledRefreshRequest request) => Task.Run(() => Channel.SubscriptionPolledRefresh(request));
+        public Task<SubscriptionCancelResponse1> SubscriptionCancelAsync(SubscriptionCancelRequest request) => Task.Run(() => Channel.SubscriptionCancel(request));
+        public Task<BrowseResponse1> BrowseAsync(BrowseRequest request) => Task.Run(() => Channel.Browse(request));
+        public Task<GetPropertiesResponse1> GetPropertiesAsync(GetPropertiesRequest request) => Task.Run(() => Channel.GetProperties(request));
 
         public Task<GetStatusResponse1> GetStatusAsync(GetStatus body) => GetStatusAsync(new GetStatusRequest { GetStatus = body });
         public Task<ReadResponse1> ReadAsync(Read body) => ReadAsync(new ReadRequest { Read = body });
