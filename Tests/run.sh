@@ -8,7 +8,7 @@ dotnet build BioCommand.slnx -nologo -v q || { echo "0 passed, 1 failed"; exit 1
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 passed=0; failed=0
 for dll in Tests/*/bin/Debug/net48/*.Tests.dll; do
-  out=$(MONO_IOMAP=all mono "$runner" "$dll" -noshadow -noappdomain 2>&1)
+  out=$(MONO_IOMAP=all timeout 900 mono "$runner" "$dll" -noshadow -noappdomain 2>&1)
   echo "$out"
   line=$(echo "$out" | grep -E '^ *[^ ]+ +Total: [0-9]+' | tail -1)
   if [ -z "$line" ]; then failed=$((failed+1)); continue; fi
