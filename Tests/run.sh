@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Builds the solution and runs every test assembly under Mono; the last line is "N passed, N failed".
-# Tests run from the repository root, the working directory the stand-ins and programs share (C:\x paths
-# land in ./C:/x under Mono). The stand-ins the tests need (Xvfb with openbox, the SQL Server stand-in) are started by .ci/run.
+# The stand-ins the tests need (Xvfb with openbox, the SQL Server and XML-DA stand-ins) are started by .ci/run from
+# the repository root, their working directory. xunit runs each assembly in its own folder; tests that share
+# C:\x paths (./C:/x under Mono) with the SQL Server stand-in set the repository root as working directory.
 set -u
 cd "$(dirname "$0")/.."
 dotnet build BioCommand.slnx -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }

@@ -91,7 +91,7 @@ Public Class clsBatchDataLogger
                         Else ' not numeric
                             miLogInterval = 60
                             dt.Rows(i).Item("DataLogInterval") = miLogInterval
-                            moDB.UpdateDb(dt.Rows(i), msDBName, "Batch")
+                            moDB.UpdateDb(dt, msDBName, "Batch")
                         End If
                         Exit For
                     End If
@@ -552,7 +552,7 @@ Public Class clsBatchDataLogger
                 Next
                 al(i) = tmptpLoops
             Next
-            moDB.UpdateDb(al, msDBName, "Loops")
+            For Each tpLoops As DbSetup.Loops In al : moDB.UpdateDb(tpLoops, msDBName, "Loops") : Next
         Catch ex As Exception
             If Not moErrLog Is Nothing Then
                 moErrLog.LogEvent(NbsEventLogger.NBSEventLogger.LogType.Critical, NbsEventLogger.NBSEventLogger.LogTargets.LogAndSend, "Error in BatchDataLogger.ChangeShutdown UpdateDB - " & ex.ToString)
@@ -738,7 +738,7 @@ Public Class clsBatchDataLogger
                                 ' Only servers named with an "NBS." prefix (in any case) get a
                                 ' shutdown item. A loop is flagged shutdownable and saved only
                                 ' when that item is added.
-                                If UCase(Left(OpcServer, 4)) = "NBS." And cnx.Item(DRs(0).Item("EquipmentName")) Then
+                                If UCase(Left(OpcServer, 4)) = "NBS." And cnx.IsControllerLockable(DRs(0).Item("EquipmentName")) Then
                                     If cnx.AddLoopSDItem(Convert.ToInt32(tpLoops.LoopID), FullLoopName) Then
                                         tpLoops.LoopShutdownable = True
                                         moDB.UpdateDb(tpLoops, msDBName, "Loops")

@@ -988,14 +988,14 @@ Friend Class clsOPCClientConn
                         For iv = 0 To uaBatchItems.Count - 1
                             ' 192 is the OPC quality code for Good. The local time of this read is
                             ' used as the timestamp.
-                            moParent.UpdateLoopData(LoopIDs(iv), ItemValues(iv), 192, Date.Now)
+                            If mb14Items Then moParent.UpdateLoopData(LoopIDs(iv), ItemValues(iv), 192, Date.Now) Else moParent.UpdateLoopDataNBS(LoopIDs(iv), ItemValues(iv), 192, Date.Now)
                         Next
                     Catch
                         ' Any failure in the read reports every item with value 0, quality 0 (Bad)
                         ' and the fixed time 1/1/2000. Consumers therefore see bad data rather
                         ' than the last good values.
                         For iv = 0 To uaBatchItems.Count - 1
-                            moParent.UpdateLoopData(LoopIDs(iv), 0, 0, "1/1/2000")
+                            If mb14Items Then moParent.UpdateLoopData(LoopIDs(iv), 0, 0, "1/1/2000") Else moParent.UpdateLoopDataNBS(LoopIDs(iv), 0, 0, "1/1/2000")
                         Next
                     End Try
 
@@ -1107,9 +1107,8 @@ Friend Class clsOPCClientConn
     End Sub
     ''' <summary>
     ''' Queues a setpoint, and a later request for the same loop replaces the value. Under OPC DA
-    ''' the SP item must already be registered; otherwise False is returned and nothing is queued.
-    ''' Under OPC UA the value is queued without checking, and WriteSetpoints then needs the SP
-    ''' path.
+    ''' the SP item must already be registered, and under OPC UA the loop's SP path; otherwise False
+    ''' is returned and nothing is queued.
     ''' </summary>
     Public Function AddSPChgRequest(ByVal LoopID As Integer, ByVal NewSP As Single) As Boolean
         Dim ItemID As Integer
@@ -1123,7 +1122,7 @@ Friend Class clsOPCClientConn
             End If
 
             If mbOPCUA = True Then
-                If Not moSPChgs Is Nothing Then
+                If Not moSPChgs Is Nothing AndAlso uaBatchItems.ContainsKey(LoopID * If(mb14Items, 14, 5) + 101) Then
                     If moSPChgs.ContainsKey(LoopID) Then
                         moSPChgs.Item(LoopID) = NewSP
                     Else
@@ -2185,11 +2184,11 @@ Friend Class clsOPCClientConn
         If moSDHandles Is Nothing Then Return (False)
         Try
             If mbOPCUA = True Then
-                If Not moSPChgs Is Nothing Then
-                    If moSPChgs.ContainsKey(LoopID) Then
-                        moSPChgs.Item(LoopID) = CInt(NewSD)
+                If Not moSDChgs Is Nothing Then
+                    If moSDChgs.ContainsKey(LoopID) Then
+                        moSDChgs.Item(LoopID) = NewSD
                     Else
-                        moSPChgs.Add(LoopID, CInt(NewSD))
+                        moSDChgs.Add(LoopID, NewSD)
                     End If
                     Return (True)
                 Else
@@ -2354,6 +2353,7 @@ Friend Class clsOPCClientConn
         Try
             If mbOPCUA = True Then
                 Dim ctrlg1 As clsControllerGroup = New clsControllerGroup(CtrlName, moUAClient, moParent)
+                moCtrls.Add(CtrlName, ctrlg1)
 
                 If ctrlg1.AddEquipmentItems Then
                     Return (True)

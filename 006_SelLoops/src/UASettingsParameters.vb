@@ -23,7 +23,7 @@ Public Class UASettingsParameters
         End Set
     End Property
 
-    Public Property EppEquip As Boolean
+    Public Property LanvezaEquip As Boolean
         Get
             Return _eppEquip
         End Get

@@ -65,6 +65,7 @@ Public Class frmAsgnEq
     '********************************************************************************************
     Private Sub frmAsgnEq_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
+        LocalizeForm()
         ' Fill the loop display grid
         GroupBox1.Text = msBrowsing
         ' The recipe ID and the loops grid both need this object, so it must exist before anything
@@ -1347,8 +1348,8 @@ Public Class frmAsgnEq
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDI").Value = Equipment & "." & LpName & ".IGain"
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDD").Value = Equipment & "." & LpName & ".DGain"
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDDB").Value = Equipment & "." & LpName & ".DeadBand"
-                dgvLoops.Rows(iRow).Cells("OPCServerTagIDCM").Value = Equipment & "." & LpName & ".Total"
-                dgvLoops.Rows(iRow).Cells("OPCServerTagIDTotal").Value = Equipment & "." & LpName & ".CtrlMode"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDCM").Value = Equipment & "." & LpName & ".CtrlMode"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDTotal").Value = Equipment & "." & LpName & ".Total"
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDSPL").Value = Equipment & "." & LpName & ".SPLowLim"
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDSPH").Value = Equipment & "." & LpName & ".SPHighLim"
                 ' The alias is rebuilt only when it ends in "_", which FillLoopsGrid sets up for

@@ -335,6 +335,23 @@ Public Class frmSelLoops
             End If
         End Try
 
+        'OPC UA Servers, from the server list: each is registered as equipment under its name and browsed on expand.
+        Try
+            n = tvOPC.Nodes.Add("OPC UA Servers")
+            For Each uaServer As UASettingsParameters In New UASvrList("C:\BioCommand\OPCUASvrList.xml").Items()
+                nBuff = n.Nodes.Add(uaServer.EqpName)
+                nBuff.ImageIndex = 11
+                nBuff.SelectedImageIndex = 11
+                nData = nBuff.Nodes.Add(msNoItems)
+                AddEquipToTable(uaServer.EqpName, uaServer.EndPointUrl)
+            Next
+        Catch ex As Exception
+            If moErrLog Is Nothing Then
+            Else
+                moErrLog.LogEvent(NBSEventLogger.NBSEventLogger.LogType.Error, NBSEventLogger.NBSEventLogger.LogTargets.File, "Error in frmSelLoop.BrowseServers - " & ex.ToString)
+            End If
+        End Try
+
         Me.Cursor = Cursors.Arrow
         ' Nodes(0) is Local Servers when that node was added first.
         tvOPC.Nodes(0).Expand()

@@ -132,9 +132,10 @@ Public Class frmSetup
         If cmbLoops.SelectedIndex = 0 Then
             msLoop = "none"
             mbCancel = False
-            ' The dialog hides rather than closes, so the caller can still read the properties
-            ' afterwards.
-            Me.Hide()
+            ' Close ends ShowDialog (Mono re-enables the caller's window only on Close, not on Hide). A
+            ' form shown with ShowDialog is not disposed by Close, and the properties read fields, so
+            ' the caller can still read them afterwards.
+            Me.Close()
             Exit Sub
         End If
         ' Max is checked before Min, and the first bad entry shows a message and keeps the dialog
@@ -153,7 +154,7 @@ Public Class frmSetup
             Exit Sub
         End If
         mbCancel = False
-        Me.Hide()
+        Me.Close()
     End Sub
 
     ''' <summary>
@@ -166,7 +167,7 @@ Public Class frmSetup
     End Function
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
-        Me.Hide()
+        Me.Close()
     End Sub
 
     Private Sub cmbColor_DrawItem(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DrawItemEventArgs) Handles cmbColor.DrawItem
