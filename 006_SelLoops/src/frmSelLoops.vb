@@ -832,8 +832,8 @@ Public Class frmSelLoops
         Dim iTemp1 As Integer
         Dim lstItems, lstSubItems As New List(Of String)
 
-        client.BrowseDomains(domain, lstSubItems)
-        client.BrowseItems(domain, lstItems)
+        client.BrowseDomains(domain, lstSubItems, False, False)
+        client.BrowseItems(domain, lstItems, False, False)
 
         Dim Node1, Node2 As TreeNode
 

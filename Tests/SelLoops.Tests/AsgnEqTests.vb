@@ -1,0 +1,47 @@
+''' <summary>Job 12: frmAsgnEq moves a recipe's loops to other equipment of the simulated OPC DA server.</summary>
+Public Class AsgnEqTests
+
+    ''' <summary>A recipe with the loops Temp and pH on BF_1, as frmSelLoops adds them.</summary>
+    Private Shared Function RecipeOnBF1() As String
+        Dim recipe As String = Db.NewRecipe()
+        Dim id As Decimal = Db.RecipeID(recipe)
+        Db.Setup.AddDb(New DbSetup.Equipment With {.EquipmentName = "BF_1", .OPCServerName = "NBS.R320TCP.1", .Description = "NBS Controller", .RecipeID = id}, "RecipeDatabase", "Equipment")
+        Dim eqID As Decimal = CDec(Db.Rows("RecipeDatabase", "Equipment", recipe).Last()("EquipmentID"))
+        For Each lp As String In {"Temp", "pH"}
+            Dim t As String = "BF_1." & lp & "."
+            Db.Setup.AddDb(New DbSetup.Loops With {.LoopName = lp, .AliasName = lp & "_1", .EquipmentID = eqID, .RecipeID = id, .OPCServerTagPV = t & "PV",
+                .OPCServerTagSP = t & "SP", .OPCServerTagOUT = t & "OU", .OPCServerTagMODE = t & "Mode", .OPCServerTagUNITS = t & "Units",
+                .OPCServerTagControlMode = t & "CtrlMode", .OPCServerTagTotalizer = t & "Total", .Unused1 = t & "Primary"}, "RecipeDatabase", "Loops")
+        Next
+        Return recipe
+    End Function
+
+    <Fact>
+    Public Sub SavesALoopMovedToAnotherControllerOnCloseAndClearReloads()
+        Dim recipe As String = RecipeOnBF1()
+        Sta(Sub()
+                Dim frm As New frmAsgnEq(recipe, "Recipe", Nothing)
+                frm.Show()
+                Dim tv As TreeView = Ctl(Of TreeView)(frm, "tvOPC"), grid As DataGridView = Ctl(Of DataGridView)(frm, "dgvLoops")
+                Dim svr As String = "Local Servers\NBS.R320TCP.1"
+                Node(tv, svr).Expand()
+                Dim rowAt As Point = grid.PointToScreen(grid.GetRowDisplayRectangle(0, False).Location + New Size(5, 5))
+
+                Press(tv, Node(tv, svr & "\BF_2"))
+                Drop(grid, svr & "\BF_2", rowAt)
+                Assert.Equal({"BF_2", "BF_2"}, Cells(grid, "Equipment"))
+                Ctl(Of Button)(frm, "btnClear").PerformClick()
+                Assert.Equal({"Temp_", "pH_"}, Cells(grid, "AliasName"))
+                Assert.Equal({Nothing, Nothing}, Cells(grid, "Equipment"))
+
+                Press(tv, Node(tv, svr & "\BF_2\Temp"))
+                Drop(grid, svr & "\BF_2\Temp", rowAt)
+                frm.Close()
+            End Sub)
+        Dim loops As DataRow() = Db.Rows("RecipeDatabase", "Loops", recipe)
+        Dim temp As DataRow = loops.Single(Function(r) CStr(r("LoopName")) = "Temp"), pH As DataRow = loops.Single(Function(r) CStr(r("LoopName")) = "pH")
+        Assert.Equal({"BF_2", "Temp_2", "BF_2.Temp.PV", "BF_2.Temp.CtrlMode", "BF_2.Temp.Total"},
+                     {Db.Equipment("RecipeDatabase", temp("EquipmentID"))("EquipmentName"), temp("AliasName"), temp("OPCServerTagIDPV"), temp("OPCServerTagIDCM"), temp("OPCServerTagIDTotal")})
+        Assert.Equal({"pH_1", "BF_1.pH.PV"}, {pH("AliasName"), pH("OPCServerTagIDPV")})
+    End Sub
+End Class

@@ -1,0 +1,78 @@
+''' <summary>
+''' Job 13: frmSvrMgr and UASettings keep the OPC UA server list in C:\BioCommand\OPCUASvrList.xml; Test connects
+''' to the simulated OPC UA server (stubs/Opc.Ua, opc.tcp://localhost:4840).
+''' </summary>
+Public Class ServerListTests
+    Implements IDisposable
+
+    Private Shared ReadOnly ListFile As String = Path.Combine("C:", "BioCommand", "OPCUASvrList.xml")
+    Private ReadOnly mbSaved As Byte() = If(File.Exists(ListFile), File.ReadAllBytes(ListFile), Nothing)
+
+    Public Sub New()
+        File.Delete(ListFile)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If mbSaved Is Nothing Then File.Delete(ListFile) Else File.WriteAllBytes(ListFile, mbSaved)
+    End Sub
+
+    ''' <summary>In the settings dialog: the url, policy and mode, then Test; then OK when the test passed, else Cancel.</summary>
+    Private Shared Function Settings(ByVal url As String, ByVal policy As String, ByVal mode As String, ByVal status As List(Of String)) As Func(Of Form, Boolean)
+        Return Function(f)
+                   If Not TypeOf f Is UASettings Then Return False
+                   Ctl(Of TextBox)(f, "TxtEndPointUrl").Text = url
+                   Ctl(Of ComboBox)(f, "CmbBoxSecurityPolicy").SelectedItem = policy
+                   Ctl(Of ComboBox)(f, "CmbSecurtyMode").SelectedItem = mode
+                   Ctl(Of Button)(f, "btnTest").PerformClick()
+                   status.Add(Ctl(Of Label)(f, "lblStatus").Text & "|" & Ctl(Of TextBox)(f, "TxtEqpName").Text & "|" & Ctl(Of TextBox)(f, "txtDesc").Text)
+                   Ctl(Of Button)(f, If(Ctl(Of Button)(f, "BtnOK").Enabled, "BtnOK", "BtnCancel")).PerformClick()
+                   Return True
+               End Function
+    End Function
+
+    <Fact>
+    Public Sub AddsEditsAndRemovesAServerTestedOnTheSimulatedServer()
+        Sta(Sub()
+                Dim frm As New frmSvrMgr()
+                frm.Show()
+                Dim lst As ListBox = Ctl(Of ListBox)(frm, "lstServers")
+                Dim status As New List(Of String)
+
+                Answering(Settings("opc.tcp://localhost:4840", "Basic256", "SignAndEncrypt", status), Sub() Ctl(Of Button)(frm, "btnAdd").PerformClick())
+                Assert.Equal(1, lst.Items.Count)
+                Dim name As String = CStr(lst.Items(0))
+                Dim saved As UASettingsParameters = New UASvrList(ListFile).Item(name)
+                Assert.Equal("|" & name & "|" & saved.UADesc, status(0))
+                Assert.NotEmpty(saved.UADesc)
+                Assert.Equal("opc.tcp://localhost:4840", saved.EndPointUrl)
+                Assert.True(saved.AuthAnonymous)
+
+                lst.SelectedIndex = 0
+                Answering(Settings("opc.tcp://127.0.0.1:4840", "None", "None", status), Sub() Ctl(Of Button)(frm, "btnEdit").PerformClick())
+                Dim list As New UASvrList(ListFile)
+                Assert.Equal(1, list.Count())
+                Assert.Equal({"opc.tcp://127.0.0.1:4840", "None"}, {list.Items().Single().EndPointUrl, list.Items().Single().SecurityPolicy})
+
+                lst.SelectedIndex = 0
+                Dim asked As List(Of String) = Answering(Reply(DialogResult.OK), Sub() Ctl(Of Button)(frm, "btnRmv").PerformClick())
+                Assert.Single(asked)
+                Assert.Equal(0, lst.Items.Count)
+                Assert.Equal(0, New UASvrList(ListFile).Count())
+                frm.Close()
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ABadUrlShowsTheConnectionErrorAndAddsNothing()
+        Sta(Sub()
+                Dim frm As New frmSvrMgr()
+                frm.Show()
+                Dim status As New List(Of String)
+                Answering(Settings("opc.tcp://localhost:4999", "None", "None", status), Sub() Ctl(Of Button)(frm, "btnAdd").PerformClick())
+                Assert.StartsWith("Connection Failed, Error- ", status.Single())
+                Assert.Equal(0, Ctl(Of ListBox)(frm, "lstServers").Items.Count)
+                Assert.False(File.Exists(ListFile))
+                frm.Close()
+            End Sub)
+    End Sub
+End Class
