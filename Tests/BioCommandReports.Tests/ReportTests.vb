@@ -93,6 +93,16 @@ Public Class ReportTests
     ''' an event and a user event; its row in the recipe database and its recipe, marked deleted or not.
     ''' </summary>
     Private Shared Function MakeBatch(name As String, recipeDeleted As Boolean, ended As Boolean) As Date
+        ' Made once a run: a pooled connection of an earlier test would keep the batch database from being dropped.
+        If Made.ContainsKey(name) Then Return Made(name)
+        ' Asks master, until the server answers: GetDatabaseInfo opens RecipeDatabase, and a failed open holds that
+        ' pool in error for a while; a CreateDb that fails shows a message box no test answers.
+        Dim dbs As New DataTable
+        Dim until As Date = Date.Now.AddSeconds(60)
+        Do Until Db.GetDb("exec sp_databases", dbs, "master").SqlError = DbSetup.SqlInformation.SqlExceptionType.Success
+            Assert.True(Date.Now < until, "The SQL Server stand-in does not answer")
+            Thread.Sleep(500)
+        Loop
         Dim t0 As Date = Date.Now.AddHours(-3)
         t0 = t0.AddTicks(-(t0.Ticks Mod TimeSpan.TicksPerSecond))
         Db.DatabaseDelete(name)
@@ -111,9 +121,7 @@ Public Class ReportTests
         Db.AddDb(New DbSetup.EventLog With {.TimeStamp = t0, .Description = "Batch started", .UserName = "test"}, name, "EventLog")
         Db.AddDb(New DbSetup.UserDefinedEventLog With {.TimeStamp = t0.AddMinutes(1), .UserName = "test", .Comments = "Feed started"}, name, "UserDefinedEventLog")
 
-        Dim dbs As New DataTable
-        ' GetDatabaseInfo connects to RecipeDatabase, so it fails on a server that has none yet.
-        If Db.GetDatabaseInfo(dbs).SqlError <> DbSetup.SqlInformation.SqlExceptionType.Success OrElse dbs.Select("DATABASE_NAME = 'RecipeDatabase'").Length = 0 Then Db.CreateDb("RecipeDatabase", "Recipe")
+        If dbs.Select("DATABASE_NAME = 'RecipeDatabase'").Length = 0 Then Db.CreateDb("RecipeDatabase", "Recipe")
         If Find("Recipe", "RecipeName", name & "Recipe") Is Nothing Then
             Db.AddDb(New DbSetup.Recipe With {.RecipeName = name & "Recipe", .Description = If(recipeDeleted, "Recipe Deleted", "A recipe"),
                      .UsedInBatch = True, .DateTime = t0}, "RecipeDatabase", "Recipe")
@@ -122,8 +130,11 @@ Public Class ReportTests
             Db.AddDb(New DbSetup.Batch With {.BatchName = name, .Description = "Report test batch", .DateTime = t0,
                      .RecipeID = CDec(Find("Recipe", "RecipeName", name & "Recipe")("RecipeID"))}, "RecipeDatabase", "Batch")
         End If
+        Made(name) = t0
         Return t0
     End Function
+
+    Private Shared ReadOnly Made As New Dictionary(Of String, Date)
 
     Private Shared Function Find(table As String, column As String, value As String) As DataRow
         Dim dt As New DataTable

@@ -14,6 +14,12 @@ Friend Module Db
     Private Function Databases() As DataTable
         Dim dbs As New DataTable
         Dim info As DbSetup.SqlInformation = Setup.GetDatabaseInfo(dbs)
+        ' GetDatabaseInfo connects to RecipeDatabase: a fresh server has none, so it is made first.
+        If info.SqlError = DbSetup.SqlInformation.SqlExceptionType.CouldNotOpenDB Then
+            Setup.CreateDb("RecipeDatabase", "Recipe")
+            dbs = New DataTable
+            info = Setup.GetDatabaseInfo(dbs)
+        End If
         If info.SqlError <> DbSetup.SqlInformation.SqlExceptionType.Success Then Throw New InvalidOperationException("no SQL server: " & info.ExceptionMessage)
         Return dbs
     End Function

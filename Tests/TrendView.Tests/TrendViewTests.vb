@@ -56,7 +56,7 @@ Public Class TrendViewTests
         Dim f As New TrendView.frmTrend("TrendPens", "Batch", 2, Status(42.5F), Log, "Trend View 2")
         ShowAndPump(f)
         Dim refused As String = Nothing
-        Answer(Sub(s)
+        Dim setup As IDisposable = Answer(Sub(s)
                    Member(Of ComboBox)(s, "cmbLoops").SelectedItem = "pH"
                    Member(Of RadioButton)(s, "optSP").Checked = True
                    Member(Of ComboBox)(s, "cmbFormat").SelectedItem = "0.00"
@@ -74,12 +74,14 @@ Public Class TrendViewTests
                    Member(Of Button)(s, "btnOK").PerformClick()
                End Sub)
         Member(Of Button)(f, "btnLp3").PerformClick()
+        setup.Dispose()
         Assert.Equal("BioCommand Trend Setup", refused)
-        Answer(Sub(r)
-                   Member(Of TextBox)(r, "txtName").Text = "Acidity"
-                   Member(Of Button)(r, "btnOK").PerformClick()
-               End Sub)
-        f.Close()
+        Using Answer(Sub(r)
+                         Member(Of TextBox)(r, "txtName").Text = "Acidity"
+                         Member(Of Button)(r, "btnOK").PerformClick()
+                     End Sub)
+            f.Close()
+        End Using
 
         f = New TrendView.frmTrend("TrendPens", "Batch", 2, Status(42.5F), Log)
         ShowAndPump(f)
@@ -96,11 +98,12 @@ Public Class TrendViewTests
         Dim t0 As Date = MakeBatch("TrendEvent")
         Dim f As New TrendView.frmTrend("TrendEvent", "Batch", 1, Status(42.5F), Log)
         ShowAndPump(f)
-        Answer(Sub(d)
-                   Member(Of TextBox)(d, "txtDesc").Text = "Inoculated"
-                   Member(Of Button)(d, "btnOK").PerformClick()
-               End Sub)
-        Member(Of Button)(f, "btnEvent").PerformClick()
+        Using Answer(Sub(d)
+                         Member(Of TextBox)(d, "txtDesc").Text = "Inoculated"
+                         Member(Of Button)(d, "btnOK").PerformClick()
+                     End Sub)
+            Member(Of Button)(f, "btnEvent").PerformClick()
+        End Using
 
         Dim ev As New DataTable
         Db.GetDb(ev, "TrendEvent", "UserDefinedEventLog")
@@ -136,8 +139,9 @@ Public Class TrendViewTests
     <Fact>
     Public Sub ARecipeInUseShowsItsPensReadOnly()
         Dim dbs As New DataTable
-        Db.GetDatabaseInfo(dbs)
-        If dbs.Select("DATABASE_NAME = 'RecipeDatabase'").Length = 0 Then Db.CreateDb("RecipeDatabase", "Recipe")
+        ' GetDatabaseInfo connects to RecipeDatabase, so on a fresh server it fails: the database is missing.
+        If Db.GetDatabaseInfo(dbs).SqlError <> DbSetup.SqlInformation.SqlExceptionType.Success OrElse
+            dbs.Select("DATABASE_NAME = 'RecipeDatabase'").Length = 0 Then Db.CreateDb("RecipeDatabase", "Recipe")
         If RecipeID("TrendRecipe") = 0 Then
             Db.AddDb(New DbSetup.Recipe With {.RecipeName = "TrendRecipe", .UsedInBatch = True, .DateTime = Date.Now}, "RecipeDatabase", "Recipe")
             Db.AddDb(New DbSetup.Loops With {.AliasName = "Agit", .LoopName = "Agit", .RecipeID = RecipeID("TrendRecipe")}, "RecipeDatabase", "Loops")
@@ -208,8 +212,14 @@ Public Class TrendViewTests
         Return If(found.Length = 0, 0, CInt(found(0)("RecipeID")))
     End Function
 
-    Private Shared Sub ShowAndPump(ByVal f As Form)
+    ''' <summary>Shows a trend and pumps until its first timer tick has read the view's set-up, then a while more.</summary>
+    Private Shared Sub ShowAndPump(ByVal f As TrendView.frmTrend)
         f.Show()
+        Dim until As Date = Date.Now.AddSeconds(60)
+        Do While Member(Of Boolean)(f, "mbReadCfg") AndAlso Date.Now < until
+            Pump(50)
+        Loop
+        Assert.False(Member(Of Boolean)(f, "mbReadCfg"))
         Pump(3000)
     End Sub
 
@@ -222,17 +232,29 @@ Public Class TrendViewTests
     End Sub
 
     ''' <summary>
-    ''' Answers the dialogs the trend opens: each step acts on the newest visible one, from that dialog's
-    ''' message loop (a step that opens a message box leaves the timer free to answer it).
+    ''' Answers the dialogs the trend opens: each step waits until a dialog other than the one the step
+    ''' before acted on is the newest form and has been shown, and acts on it from that dialog's message loop (a step
+    ''' that opens a message box leaves the timer free to answer it). The next step waits until this one
+    ''' has run. Disposing stops the answers.
     ''' </summary>
     Private Shared Function Answer(ByVal ParamArray steps() As Action(Of Form)) As IDisposable
         Dim queue As New Queue(Of Action(Of Form))(steps)
-        Dim t As New Windows.Forms.Timer With {.Interval = 300}
+        Dim t As New Windows.Forms.Timer With {.Interval = 100}
+        Dim last As Form = Nothing, busy As Boolean = False
         AddHandler t.Tick, Sub()
-                               Dim top As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(o) o.Visible AndAlso Not TypeOf o Is TrendView.frmTrend)
-                               If queue.Count = 0 Then t.Dispose()
-                               If top Is Nothing OrElse queue.Count = 0 Then Return
-                               top.BeginInvoke(queue.Dequeue(), top)
+                               If busy OrElse queue.Count = 0 Then Return
+                               Dim top As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(o) o.Visible AndAlso Not o.IsDisposed)
+                               If top Is Nothing OrElse top Is last OrElse TypeOf top Is TrendView.frmTrend OrElse Not top.IsHandleCreated Then Return
+                               ' Mono marks a form once its Shown event has been raised; a dialog closed before that stays open.
+                               Dim shown As FieldInfo = GetType(Form).GetField("shown_raised", BindingFlags.Instance Or BindingFlags.NonPublic)
+                               If shown IsNot Nothing AndAlso Not CBool(shown.GetValue(top)) Then Return
+                               Dim stepToRun As Action(Of Form) = queue.Dequeue()
+                               last = top
+                               busy = True
+                               top.BeginInvoke(Sub()
+                                                   busy = False
+                                                   stepToRun(top)
+                                               End Sub)
                            End Sub
         t.Start()
         Return t
