@@ -17,6 +17,8 @@ Friend Module Db
         ' GetDatabaseInfo connects to RecipeDatabase: a fresh server has none, so it is made first.
         If info.SqlError = DbSetup.SqlInformation.SqlExceptionType.CouldNotOpenDB Then
             Setup.CreateDb("RecipeDatabase", "Recipe")
+            ' The pool keeps the failed open's error for a while: connections to RecipeDatabase start afresh.
+            SqlClient.SqlConnection.ClearAllPools()
             dbs = New DataTable
             info = Setup.GetDatabaseInfo(dbs)
         End If
