@@ -14,6 +14,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
+using System.Runtime.InteropServices;
 using System.Text;
 using System.Threading;
 
@@ -94,10 +95,15 @@ namespace SqlServerStandIn
             }
         }
 
+        // kill(pid, 0) asks the kernel of this process's own pid namespace, which the mounted /proc may not show.
+        [DllImport("libc", SetLastError = true)]
+        static extern int kill(int pid, int signal);
+
         static bool Alive(int pid)
         {
+            if (kill(pid, 0) != 0 && Marshal.GetLastWin32Error() != 1) return false; // 1: EPERM, alive but not ours
             try { string stat = File.ReadAllText("/proc/" + pid + "/stat"); return stat[stat.LastIndexOf(')') + 2] != 'Z'; }
-            catch (IOException) { return false; }
+            catch (IOException) { return true; }
         }
 
         static int ParentPid()

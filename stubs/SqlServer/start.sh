@@ -24,7 +24,7 @@ MONO_IOMAP=all nohup mono $dir/Debug/net48/SqlServer.exe --parent $PPID "$@" > $
 echo $! > $pidfile
 for i in $(seq 1 100); do
   grep -q listening $dir/sqlserver.log 2>/dev/null && exit 0
-  running || break
+  kill -0 $! 2>/dev/null || break
   sleep 0.1
 done
 echo "SQL Server stand-in did not start:" >&2

@@ -15,6 +15,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Runtime.InteropServices;
 using System.Text;
 using System.Threading;
 using System.Xml;
@@ -54,7 +55,7 @@ namespace XmlDaServerStandIn
             listener.Prefixes.Add("http://localhost:" + port + "/");
             listener.Start();
             if (parent == 0) parent = ParentPid();
-            Start(() => { while (Directory.Exists("/proc/" + parent)) Thread.Sleep(1000); Environment.Exit(0); });
+            Start(() => { while (kill(parent, 0) == 0 || Marshal.GetLastWin32Error() == 1) Thread.Sleep(1000); Environment.Exit(0); });
             Console.WriteLine("OPC XML-DA server stand-in listening on http://127.0.0.1:" + port + "/");
             while (true)
             {
@@ -68,6 +69,10 @@ namespace XmlDaServerStandIn
         }
 
         static void Start(ThreadStart body) { new Thread(body) { IsBackground = true }.Start(); }
+
+        // kill(pid, 0) asks the kernel of this process's own pid namespace, which the mounted /proc may not show.
+        [DllImport("libc", SetLastError = true)]
+        static extern int kill(int pid, int signal);
 
         static int ParentPid()
         {
