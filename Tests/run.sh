@@ -6,7 +6,7 @@
 set -u
 cd "$(dirname "$0")/.."
 dotnet build BioCommand.slnx -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
-runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
+runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 passed=0; failed=0
 for dll in Tests/*/bin/Debug/net48/*.Tests.dll; do
   out=$(MONO_IOMAP=all timeout 900 mono "$runner" "$dll" -noshadow -noappdomain 2>&1)
