@@ -157,14 +157,6 @@ Public Class ReportTests
         Return Regex.Replace(viewer.Controls.OfType(Of TextBox)().Single().Text, " +", " ")
     End Function
 
-    Private Shared Sub Pump(ms As Integer)
-        Dim until As Date = Date.Now.AddMilliseconds(ms)
-        Do While Date.Now < until
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-    End Sub
-
     ''' <summary>Hands the next modal dialog the form opens to the answer.</summary>
     Private Shared Function Answer(reply As Action(Of Form)) As Windows.Forms.Timer
         Dim t As New Windows.Forms.Timer With {.Interval = 300}
@@ -176,13 +168,6 @@ Public Class ReportTests
                            End Sub
         t.Start()
         Return t
-    End Function
-
-    ''' <summary>A control or field of a form, by its name in the form's code.</summary>
-    Private Shared Function Member(Of T)(o As Object, name As String) As T
-        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
-        Dim p As PropertyInfo = o.GetType().GetProperty(name, flags)
-        Return CType(If(p IsNot Nothing, p.GetValue(o), o.GetType().GetField(name, flags).GetValue(o)), T)
     End Function
 
 End Class

@@ -22,7 +22,7 @@ Public Class AsgnEqTests
         Sta(Sub()
                 Dim frm As New frmAsgnEq(recipe, "Recipe", Nothing)
                 frm.Show()
-                Dim tv As TreeView = Ctl(Of TreeView)(frm, "tvOPC"), grid As DataGridView = Ctl(Of DataGridView)(frm, "dgvLoops")
+                Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC"), grid As DataGridView = Member(Of DataGridView)(frm, "dgvLoops")
                 Dim svr As String = "Local Servers\NBS.R320TCP.1"
                 Node(tv, svr).Expand()
                 Dim rowAt As Point = grid.PointToScreen(grid.GetRowDisplayRectangle(0, False).Location + New Size(5, 5))
@@ -30,7 +30,7 @@ Public Class AsgnEqTests
                 Press(tv, Node(tv, svr & "\BF_2"))
                 Drop(grid, svr & "\BF_2", rowAt)
                 Assert.Equal({"BF_2", "BF_2"}, Cells(grid, "Equipment"))
-                Ctl(Of Button)(frm, "btnClear").PerformClick()
+                Member(Of Button)(frm, "btnClear").PerformClick()
                 Assert.Equal({"Temp_", "pH_"}, Cells(grid, "AliasName"))
                 Assert.Equal({Nothing, Nothing}, Cells(grid, "Equipment"))
 

@@ -9,7 +9,7 @@ Public Class SelLoopsTests
     Private Shared Function Open(ByVal name As String, ByVal type As String) As frmSelLoops
         Dim frm As New frmSelLoops(name, type, Nothing)
         frm.Show()
-        Dim tv As TreeView = Ctl(Of TreeView)(frm, "tvOPC")
+        Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC")
         Pump(Function()
                  Return tv.Nodes.Count = 3 AndAlso tv.Nodes(0).IsExpanded
              End Function)
@@ -29,13 +29,13 @@ Public Class SelLoopsTests
         Dim recipe As String = Db.NewRecipe()
         Sta(Sub()
                 Dim frm As frmSelLoops = Open(recipe, "Recipe")
-                Dim tv As TreeView = Ctl(Of TreeView)(frm, "tvOPC"), grid As DataGridView = Ctl(Of DataGridView)(frm, "dgvLoops")
+                Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC"), grid As DataGridView = Member(Of DataGridView)(frm, "dgvLoops")
                 Node(tv, Svr).Expand()
                 Assert.Equal({"BF_1", "BF_2"}, Node(tv, Svr).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
                 Assert.Equal({"Temp", "pH", "DO", "Agit"}, Node(tv, Svr & "\BF_1").Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
 
                 Press(tv, Node(tv, Svr & "\BF_1\Temp"))
-                Ctl(Of Button)(frm, "btnAddNBS").PerformClick()
+                Member(Of Button)(frm, "btnAddNBS").PerformClick()
                 Dim lp As DataRow = Db.Rows("RecipeDatabase", "Loops", recipe).Single()
                 Dim eq As DataRow = Db.Equipment("RecipeDatabase", lp("EquipmentID"))
                 Assert.Equal({"BF_1", "NBS.R320TCP.1"}, {eq("EquipmentName"), eq("OPCServer")})
@@ -51,10 +51,10 @@ Public Class SelLoopsTests
                 Assert.Equal(37.5, CDbl(lp("InitialSetpoint")))
 
                 Clipboard.Clear()
-                Ctl(Of Button)(frm, "btnCpy").PerformClick()
+                Member(Of Button)(frm, "btnCpy").PerformClick()
                 Assert.True(Clipboard.ContainsImage())
-                Dim shot As Bitmap = Ctl(Of Bitmap)(frm, "memImage")
-                Assert.Equal(New Size(frm.ClientSize.Width, frm.ClientSize.Height - Ctl(Of StatusStrip)(frm, "StatusStrip1").Height), shot.Size)
+                Dim shot As Bitmap = Member(Of Bitmap)(frm, "memImage")
+                Assert.Equal(New Size(frm.ClientSize.Width, frm.ClientSize.Height - Member(Of StatusStrip)(frm, "StatusStrip1").Height), shot.Size)
 
                 grid.Rows(0).Selected = True
                 Raise(grid, "OnKeyDown", New KeyEventArgs(Keys.Delete))
@@ -69,18 +69,18 @@ Public Class SelLoopsTests
         Dim batch As String = Db.NewBatch()
         Sta(Sub()
                 Dim frm As frmSelLoops = Open(batch, "Batch")
-                Dim tv As TreeView = Ctl(Of TreeView)(frm, "tvOPC"), grid As DataGridView = Ctl(Of DataGridView)(frm, "dgvLoops")
+                Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC"), grid As DataGridView = Member(Of DataGridView)(frm, "dgvLoops")
                 Dim net As String = "Network Servers\" & Environment.MachineName
                 Node(tv, net).Expand()
                 Node(tv, net & "\NBS.R320TCP.1").Expand()
                 For Each item As String In {"PV", "SP"}
                     Dim n As TreeNode = Node(tv, net & "\NBS.R320TCP.1\BF_2\pH\" & item)
                     Press(tv, n)
-                    Drop(Ctl(Of TextBox)(frm, "txt" & item), n.FullPath)
+                    Drop(Member(Of TextBox)(frm, "txt" & item), n.FullPath)
                 Next
-                Assert.True(Ctl(Of GroupBox)(frm, "GroupBox2").Visible)
-                Ctl(Of TextBox)(frm, "txtLpName").Text = "Acidity"
-                Ctl(Of Button)(frm, "btnAddItems").PerformClick()
+                Assert.True(Member(Of GroupBox)(frm, "GroupBox2").Visible)
+                Member(Of TextBox)(frm, "txtLpName").Text = "Acidity"
+                Member(Of Button)(frm, "btnAddItems").PerformClick()
 
                 Dim lp As DataRow = Db.Rows(batch, "Loops").Single()
                 Dim eq As DataRow = Db.Equipment(batch, lp("EquipmentID"))
@@ -108,16 +108,16 @@ Public Class SelLoopsTests
         Try
             Sta(Sub()
                     Dim frm As frmSelLoops = Open(recipe, "Recipe")
-                    Dim tv As TreeView = Ctl(Of TreeView)(frm, "tvOPC")
+                    Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC")
                     Node(tv, "OPC UA Servers\SimUA").Expand()
                     Assert.Equal({"BF_1", "BF_2"}, Node(tv, "OPC UA Servers\SimUA").Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
                     For Each item As String In {"PV", "SP"}
                         Dim n As TreeNode = Node(tv, "OPC UA Servers\SimUA\BF_1\pH\" & item)
                         Press(tv, n)
-                        Drop(Ctl(Of TextBox)(frm, "txt" & item), CStr(n.Tag))
+                        Drop(Member(Of TextBox)(frm, "txt" & item), CStr(n.Tag))
                     Next
-                    Ctl(Of TextBox)(frm, "txtLpName").Text = "UA pH"
-                    Ctl(Of Button)(frm, "btnAddItems").PerformClick()
+                    Member(Of TextBox)(frm, "txtLpName").Text = "UA pH"
+                    Member(Of Button)(frm, "btnAddItems").PerformClick()
                     frm.Close()
                 End Sub)
         Finally

@@ -20,12 +20,12 @@ Public Class ServerListTests
     Private Shared Function Settings(ByVal url As String, ByVal policy As String, ByVal mode As String, ByVal status As List(Of String)) As Func(Of Form, Boolean)
         Return Function(f)
                    If Not TypeOf f Is UASettings Then Return False
-                   Ctl(Of TextBox)(f, "TxtEndPointUrl").Text = url
-                   Ctl(Of ComboBox)(f, "CmbBoxSecurityPolicy").SelectedItem = policy
-                   Ctl(Of ComboBox)(f, "CmbSecurtyMode").SelectedItem = mode
-                   Ctl(Of Button)(f, "btnTest").PerformClick()
-                   status.Add(Ctl(Of Label)(f, "lblStatus").Text & "|" & Ctl(Of TextBox)(f, "TxtEqpName").Text & "|" & Ctl(Of TextBox)(f, "txtDesc").Text)
-                   Ctl(Of Button)(f, If(Ctl(Of Button)(f, "BtnOK").Enabled, "BtnOK", "BtnCancel")).PerformClick()
+                   Member(Of TextBox)(f, "TxtEndPointUrl").Text = url
+                   Member(Of ComboBox)(f, "CmbBoxSecurityPolicy").SelectedItem = policy
+                   Member(Of ComboBox)(f, "CmbSecurtyMode").SelectedItem = mode
+                   Member(Of Button)(f, "btnTest").PerformClick()
+                   status.Add(Member(Of Label)(f, "lblStatus").Text & "|" & Member(Of TextBox)(f, "TxtEqpName").Text & "|" & Member(Of TextBox)(f, "txtDesc").Text)
+                   Member(Of Button)(f, If(Member(Of Button)(f, "BtnOK").Enabled, "BtnOK", "BtnCancel")).PerformClick()
                    Return True
                End Function
     End Function
@@ -35,10 +35,10 @@ Public Class ServerListTests
         Sta(Sub()
                 Dim frm As New frmSvrMgr()
                 frm.Show()
-                Dim lst As ListBox = Ctl(Of ListBox)(frm, "lstServers")
+                Dim lst As ListBox = Member(Of ListBox)(frm, "lstServers")
                 Dim status As New List(Of String)
 
-                Answering(Settings("opc.tcp://localhost:4840", "Basic256", "SignAndEncrypt", status), Sub() Ctl(Of Button)(frm, "btnAdd").PerformClick())
+                Answering(Settings("opc.tcp://localhost:4840", "Basic256", "SignAndEncrypt", status), Sub() Member(Of Button)(frm, "btnAdd").PerformClick())
                 Assert.Equal(1, lst.Items.Count)
                 Dim name As String = CStr(lst.Items(0))
                 Dim saved As UASettingsParameters = New UASvrList(ListFile).Item(name)
@@ -48,13 +48,13 @@ Public Class ServerListTests
                 Assert.True(saved.AuthAnonymous)
 
                 lst.SelectedIndex = 0
-                Answering(Settings("opc.tcp://127.0.0.1:4840", "None", "None", status), Sub() Ctl(Of Button)(frm, "btnEdit").PerformClick())
+                Answering(Settings("opc.tcp://127.0.0.1:4840", "None", "None", status), Sub() Member(Of Button)(frm, "btnEdit").PerformClick())
                 Dim list As New UASvrList(ListFile)
                 Assert.Equal(1, list.Count())
                 Assert.Equal({"opc.tcp://127.0.0.1:4840", "None"}, {list.Items().Single().EndPointUrl, list.Items().Single().SecurityPolicy})
 
                 lst.SelectedIndex = 0
-                Dim asked As List(Of String) = Answering(Reply(DialogResult.OK), Sub() Ctl(Of Button)(frm, "btnRmv").PerformClick())
+                Dim asked As List(Of String) = Answering(Reply(DialogResult.OK), Sub() Member(Of Button)(frm, "btnRmv").PerformClick())
                 Assert.Single(asked)
                 Assert.Equal(0, lst.Items.Count)
                 Assert.Equal(0, New UASvrList(ListFile).Count())
@@ -68,9 +68,9 @@ Public Class ServerListTests
                 Dim frm As New frmSvrMgr()
                 frm.Show()
                 Dim status As New List(Of String)
-                Answering(Settings("opc.tcp://localhost:4999", "None", "None", status), Sub() Ctl(Of Button)(frm, "btnAdd").PerformClick())
+                Answering(Settings("opc.tcp://localhost:4999", "None", "None", status), Sub() Member(Of Button)(frm, "btnAdd").PerformClick())
                 Assert.StartsWith("Connection Failed, Error- ", status.Single())
-                Assert.Equal(0, Ctl(Of ListBox)(frm, "lstServers").Items.Count)
+                Assert.Equal(0, Member(Of ListBox)(frm, "lstServers").Items.Count)
                 Assert.False(File.Exists(ListFile))
                 frm.Close()
             End Sub)

@@ -10,8 +10,6 @@ Imports System.Threading
 ''' (frmSelLoops starts its timer in Activated).
 ''' </summary>
 Friend Module Ui
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic
-
     ''' <summary>
     ''' Runs the body on an STA thread and fails the test with its exception. The forms read NBSServerList.txt beside
     ''' the program, here the test runner: it is put there for the run.
@@ -36,28 +34,6 @@ Friend Module Ui
         ' A dialog nobody answers would hold the run: fail with what is open instead.
         If Not ended Then Throw New TimeoutException("open: " & String.Join(", ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.Text)))
         If err IsNot Nothing Then Throw New Exception(err.Message, err)
-    End Sub
-
-    ''' <summary>Pumps messages until the condition holds; 30 s at most.</summary>
-    Sub Pump(ByVal cond As Func(Of Boolean))
-        Dim until As Date = Date.Now.AddSeconds(30)
-        Do Until cond()
-            If Date.Now > until Then Throw New TimeoutException("the form did not get there")
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-    End Sub
-
-    ''' <summary>A control or field of a form, by its name in the form's code.</summary>
-    Function Ctl(Of T)(ByVal owner As Object, ByVal name As String) As T
-        Dim p As PropertyInfo = owner.GetType().GetProperty(name, Flags)
-        If p IsNot Nothing Then Return CType(p.GetValue(owner), T)
-        Return CType(owner.GetType().GetField(name, Flags).GetValue(owner), T)
-    End Function
-
-    ''' <summary>Raises a control's event as the control does on input (OnMouseDown, OnDragDrop, OnKeyDown...).</summary>
-    Sub Raise(ByVal c As Control, ByVal method As String, ByVal e As EventArgs)
-        c.GetType().GetMethod(method, Flags, Nothing, {e.GetType()}, Nothing).Invoke(c, {e})
     End Sub
 
     ''' <summary>The node at a tree path such as "Local Servers\NBS.R320TCP.1\BF_1".</summary>

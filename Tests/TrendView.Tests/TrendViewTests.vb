@@ -223,14 +223,6 @@ Public Class TrendViewTests
         Pump(3000)
     End Sub
 
-    Private Shared Sub Pump(ByVal ms As Integer)
-        Dim until As Date = Date.Now.AddMilliseconds(ms)
-        Do While Date.Now < until
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-    End Sub
-
     ''' <summary>
     ''' Answers the dialogs the trend opens: each step waits until a dialog other than the one the step
     ''' before acted on is the newest form and has been shown, and acts on it from that dialog's message loop (a step
@@ -259,18 +251,6 @@ Public Class TrendViewTests
         t.Start()
         Return t
     End Function
-
-    ''' <summary>A control or field of a form, by its name in the form's code.</summary>
-    Private Shared Function Member(Of T)(ByVal o As Object, ByVal name As String) As T
-        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
-        Dim p As PropertyInfo = o.GetType().GetProperty(name, flags)
-        Return CType(If(p IsNot Nothing, p.GetValue(o), o.GetType().GetField(name, flags).GetValue(o)), T)
-    End Function
-
-    ''' <summary>Raises a control's event through its protected On... method, as Windows does.</summary>
-    Private Shared Sub Raise(ByVal c As Control, ByVal method As String, ByVal e As EventArgs)
-        c.GetType().GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, {e})
-    End Sub
 
     Private Shared Function Grab(ByVal at As Point, ByVal size As Size) As Bitmap
         Dim bmp As New Bitmap(size.Width, size.Height)
