@@ -27,13 +27,11 @@ Public Module Start
     ''' <summary>Runs one command; returns the process exit code (0 done, 1 error, 2 usage).</summary>
     Public Function Run(ByVal args() As String, ByVal out As IO.TextWriter) As Integer
         Dim cmd As String = If(args.Length > 0, args(0).ToLowerInvariant(), "")
-        Dim db As DbSetup.DatabaseSetup
+        Dim db As New DbSetup.DatabaseSetup(ErrLog)
         Select Case cmd & "/" & CStr(args.Length)
             Case "createdb/2"
-                db = New DbSetup.DatabaseSetup(ErrLog)
                 Return Report(db.CreateDb(args(1), DbType(args(1))), out)
             Case "listdb/1"
-                db = New DbSetup.DatabaseSetup(ErrLog)
                 Dim dt As New DataTable
                 Dim info As DbSetup.SqlInformation = db.GetDatabaseInfo(dt)
                 For Each dr As DataRow In dt.Rows
@@ -41,24 +39,18 @@ Public Module Start
                 Next
                 Return Report(info, out)
             Case "backup/3"
-                db = New DbSetup.DatabaseSetup(ErrLog)
                 Return Report(db.DatabaseBackup(args(1), args(2)), out)
             Case "restore/3"
-                db = New DbSetup.DatabaseSetup(ErrLog)
                 Return Report(db.DatabaseRestore(args(1), args(2)), out)
             Case "deletedb/2"
-                db = New DbSetup.DatabaseSetup(ErrLog)
                 Return Report(db.DatabaseDelete(args(1)), out)
             Case "deletebatch/2"
-                db = New DbSetup.DatabaseSetup(ErrLog)
                 Return Report(db.DatabaseBatchDelete(args(1)), out)
             Case "repair/2"
-                db = New DbSetup.DatabaseSetup(ErrLog)
                 Return Report(db.TroubleshootDb(args(1), DbType(args(1))), out)
             Case "trend/3", "trend/4"
                 ' frmTrend as the main window on the saved view TRENDID, or on a new view (the next free
                 ' TrendID) that asks for its name on close. No logger runs here, so its current-status table stays empty.
-                db = New DbSetup.DatabaseSetup(ErrLog)
                 Dim trendLog As New QuavovexEventLogger.QUAVOVEXEventLogger("C:\BioCommand\errorLogTrend.txt", "Error", True)
                 Dim stat As New DataTable
                 db.CreateCurrentStatusDT(stat)
