@@ -97,7 +97,8 @@ Public Class LoggerTests
             b.Start()
             Assert.True(b.Logger.LockController(1, True))
             Assert.True(CBool(Batch.Item("BF_1.Lock").ItemValue))
-            Batch.Until(Function() b.Rows("Equipment")(0)("Locked") = True)
+            ' Each connection writes its own controllers' rows: BF_1 (DA) and BF_2 (UA) in their own refreshes.
+            Batch.Until(Function() b.Rows("Equipment")(0)("Locked") = True AndAlso b.Rows("Equipment")(1)("Name").ToString() <> "")
             Dim eq As DataRow() = b.Rows("Equipment")
             Assert.Equal({"True", "BF_1", "1.0", "1.0", "Simulated"}, {eq(0)("DeviceLockable").ToString(), eq(0)("Name"), eq(0)("SoftVer"), eq(0)("CtrlVer"), eq(0)("Type")})
             Assert.Equal({"BF_2", "1.0"}, {eq(1)("Name"), eq(1)("SoftVer")})
