@@ -609,7 +609,7 @@ namespace DbSetup
                                 // DataLogID, LoopID and Datetime are required. Every measured
                                 // value after them may be NULL and then stays unset.
                                 myDataLog.DataLogID = myReader.GetDecimal(0);
-                                myDataLog.LoopID = myReader.GetDecimal(1);
+                                myDataLog.LoopID = Convert.ToDecimal(myReader.GetValue(1));
                                 myDataLog.Datetime = myReader.GetDateTime(2);
                                 if (!(myReader.GetValue(3) is DBNull))
                                     myDataLog.SP = (float)myReader.GetDouble(3);  // ****Be Careful if you may have DBNull values***

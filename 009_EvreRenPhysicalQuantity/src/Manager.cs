@@ -266,7 +266,10 @@ namespace EvreRen.PhysicalQuantity
         if (string.Compare(quantityInfo.Default, unitInfo.Identifier, true) == 0)
           calculatedValue = LimitDouble(value, unitInfo.Min, unitInfo.Max);
         else
-          calculatedValue = LimitDouble(value * unitInfo.Slope + unitInfo.Offset, unitInfo.Min, unitInfo.Max);
+        {
+          UnitInfo defaultUnit = UnitInformation(quantity, quantityInfo.Default);
+          calculatedValue = LimitDouble(value * unitInfo.Slope + unitInfo.Offset, defaultUnit.Min, defaultUnit.Max);
+        }
       }
       catch
       {

@@ -126,6 +126,8 @@ namespace DbSetup.Tests
             string report = " Select [Datetime],AliasName,[Setpoint],[PV],[Output],[Mode],[Units] From DataLog, Loops Where DataLog.LoopID = Loops.LoopID and DataLog.Datetime > '" + Start + "'";
             Assert.Equal(Success, Db.GetDb(report, dt = new DataTable(), batch).SqlError);
             Assert.Equal(new[] { "pH alias 6.5", "Temp alias 31", "Temp alias 35" }, dt.Rows.Cast<DataRow>().Select(r => r["AliasName"] + " " + r["PV"]).OrderBy(x => x));
+            Assert.Equal(Success, Db.GetDb(ref al, batch, "DataLog").SqlError);
+            Assert.Equal(new[] { 1m, 1m, 1m, 2m, 9m }, al.Cast<DataLog>().Select(d => d.LoopID).OrderBy(x => x));
         }
 
         [Fact]

@@ -49,6 +49,9 @@ namespace EvreRen.OPC.Client.Tests
             Assert.Equal(QualityType.good, sp.Quality);
             client.ReadValues(new[] { "Objects/BF_1/Temp/SP", "Objects/BF_1/Temp/Mode" }, out var values);
             Assert.Equal(new object[] { 37.0, "Auto" }, values);
+            Assert.True(client.Write(new[] { "Objects/BF_1/Temp/PGain", "Objects/BF_1/Temp/DeadBand" }, new object[] { 2.25, 0.75 }));
+            client.ReadValues(new[] { "Objects/BF_1/Temp/PGain", "Objects/BF_1/Temp/DeadBand" }, out values);
+            Assert.Equal(new object[] { 2.25, 0.75 }, values);
 
             var pv = client.CreateVariable("Objects/BF_1/Temp/PV");
             var changes = new List<double>();

@@ -16,6 +16,7 @@ namespace EvreRen.PhysicalQuantity.Tests
             Assert.Equal(37.0, manager.DefaultFromUnit("Temperature", "DegF", 98.6), 6);
             Assert.Equal(98.6, manager.DefaultToUnit("Temperature", "DegF", 37.0), 6);
             Assert.Equal(1000.0, manager.DefaultFromUnit("Temperature", "DegC", 5000.0));
+            Assert.Equal(-23.15, manager.DefaultFromUnit("Temperature", "K", 250.0), 6);
         }
 
         [Fact]

@@ -833,7 +833,7 @@ namespace EvreRen.OPC.Client.UA
                     var index = 0;
                     foreach (var name in names)
                     {
-                        var valueToWrite = new WriteValue { NodeId = new NodeId(CreateNodeName(name)), AttributeId = Attributes.Value, Value = new DataValue((Variant)values[index++]) };
+                        var valueToWrite = new WriteValue { NodeId = new NodeId(CreateNodeName(name)), AttributeId = Attributes.Value, Value = new DataValue(new Variant(values[index++])) };
                         nodesToWrite.Add(valueToWrite);
                     }
 
