@@ -287,6 +287,7 @@ Partial Class frmSelLoops
         'dgvLoops
         '
         Me.dgvLoops.AllowDrop = True
+        Me.dgvLoops.AllowUserToAddRows = False
         Me.dgvLoops.BackgroundColor = System.Drawing.Color.White
         Me.dgvLoops.BorderStyle = System.Windows.Forms.BorderStyle.None
         Me.dgvLoops.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize

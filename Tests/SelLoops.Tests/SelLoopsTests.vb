@@ -16,12 +16,12 @@ Public Class SelLoopsTests
         Return frm
     End Function
 
-    ''' <summary>Types a value into a grid cell and leaves the cell, as a person does.</summary>
+    ''' <summary>Types a value into a cell of the first row, here the last loop row, and presses Enter, as a person does.</summary>
     Private Shared Sub Edit(ByVal grid As DataGridView, ByVal column As String, ByVal value As String)
         grid.CurrentCell = grid.Rows(0).Cells(column)
         grid.BeginEdit(True)
         grid.EditingControl.Text = value
-        grid.EndEdit()
+        GetType(DataGridView).GetMethod("ProcessDialogKey", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid, {Keys.Enter})
     End Sub
 
     <Fact>
