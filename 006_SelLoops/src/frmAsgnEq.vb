@@ -1352,6 +1352,7 @@ Public Class frmAsgnEq
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDTotal").Value = Equipment & "." & LpName & ".Total"
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDSPL").Value = Equipment & "." & LpName & ".SPLowLim"
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDSPH").Value = Equipment & "." & LpName & ".SPHighLim"
+                dgvLoops.Rows(iRow).Cells("Unused1").Value = Equipment & "." & LpName & ".Primary"
                 ' The alias is rebuilt only when it ends in "_", which FillLoopsGrid sets up for
                 ' aliases built from the loop name. Aliases the user typed are left as they are.
                 If Strings.Right(dgvLoops.Rows(iRow).Cells("AliasName").Value, 1) = "_" Then

@@ -40,8 +40,8 @@ Public Class AsgnEqTests
             End Sub)
         Dim loops As DataRow() = Db.Rows("RecipeDatabase", "Loops", recipe)
         Dim temp As DataRow = loops.Single(Function(r) CStr(r("LoopName")) = "Temp"), pH As DataRow = loops.Single(Function(r) CStr(r("LoopName")) = "pH")
-        Assert.Equal({"BF_2", "Temp_2", "BF_2.Temp.PV", "BF_2.Temp.CtrlMode", "BF_2.Temp.Total"},
-                     {Db.Equipment("RecipeDatabase", temp("EquipmentID"))("EquipmentName"), temp("AliasName"), temp("OPCServerTagIDPV"), temp("OPCServerTagIDCM"), temp("OPCServerTagIDTotal")})
+        Assert.Equal({"BF_2", "Temp_2", "BF_2.Temp.PV", "BF_2.Temp.CtrlMode", "BF_2.Temp.Total", "BF_2.Temp.Primary"},
+                     {Db.Equipment("RecipeDatabase", temp("EquipmentID"))("EquipmentName"), temp("AliasName"), temp("OPCServerTagIDPV"), temp("OPCServerTagIDCM"), temp("OPCServerTagIDTotal"), temp("Unused1")})
         Assert.Equal({"pH_1", "BF_1.pH.PV"}, {pH("AliasName"), pH("OPCServerTagIDPV")})
     End Sub
 End Class
