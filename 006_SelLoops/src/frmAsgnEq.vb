@@ -649,6 +649,10 @@ Public Class frmAsgnEq
     '********************************************************************************************
     Private Sub tvOPC_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tvOPC.DoubleClick
 
+        ' Assigns the node pressed, as a drop onto the grid does.
+        If Not moDragNode Is Nothing Then
+            SelectEquipment(moDragNode, -1)
+        End If
 
     End Sub
 

@@ -35,7 +35,7 @@ Public Class AsgnEqTests
                 Assert.Equal({Nothing, Nothing}, Cells(grid, "Equipment"))
 
                 Press(tv, Node(tv, svr & "\BF_2\Temp"))
-                Drop(grid, svr & "\BF_2\Temp", rowAt)
+                Raise(tv, "OnDoubleClick", EventArgs.Empty)
                 frm.Close()
             End Sub)
         Dim loops As DataRow() = Db.Rows("RecipeDatabase", "Loops", recipe)
