@@ -114,6 +114,7 @@ Friend Class clsControllerGroup
             msEquipItems(3) = "Objects/" & msCtrlName & "/SoftwareVersion"
             msEquipItems(4) = "Objects/" & msCtrlName & "/VesselSize"
             msEquipItems(5) = "Objects/" & msCtrlName & "/VesselType"
+            mbLockable = True
             Return True
         Else
             Dim AddItems(4) As OPCDA.NET.OPCItemDef
@@ -157,8 +158,7 @@ Friend Class clsControllerGroup
                     ' throws on the duplicate key.
                     moHandles.Add(AddItems(intLcv).HandleClient, opcErrors(intLcv).HandleServer)
                     intItemCount += 1
-                    ' Lockable is true only when the lock item was accepted. The UA path never
-                    ' sets it.
+                    ' Lockable is true only when the lock item was accepted.
                     If intLcv = 0 Then mbLockable = True
                 End If
             Next

@@ -134,6 +134,7 @@ Friend Class clsOPCClientConn
             moDGainChgs = New Generic.Dictionary(Of Integer, Single)
             moDBGainChgs = New Generic.Dictionary(Of Integer, Single)
             moCntrlModeChgs = New Generic.Dictionary(Of Integer, Single)
+            moPrimaryChgs = New Generic.Dictionary(Of Integer, Single)
 
             moSDChgs = New Generic.Dictionary(Of Integer, Boolean)
             moSDHandles = New Generic.Dictionary(Of Integer, Integer)

@@ -1224,7 +1224,7 @@ Public Class frmAsgnEq
             If msDBType = "Batch" Then
                 moDB.GetDb(tblEquipment, msDBName, "Equipment")
             Else
-                moDB.GetDb(CType(miRecipeID, Decimal), tblEquipment, "RecipeDatabase", "Equipment")
+                moDB.GetDb(tblEquipment, "RecipeDatabase", "Equipment")
             End If
             Dim aryEquipment() As DataRow = tblEquipment.Select("EquipmentName = '" & Replace(sEquipment, "'", "''") & "'")
             If aryEquipment.Length > 0 Then

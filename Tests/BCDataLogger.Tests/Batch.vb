@@ -3,7 +3,8 @@ Imports SimulatedPlant
 ''' <summary>
 ''' A running batch made for a test, through DbSetup and the SQL Server stand-in (started beforehand), on the simulated
 ''' plant: equipment BF_1 on the DA server (NBS.R320TCP.1), BF_2 on the UA server, BF_9 on a UA url no server
-''' answers; loops 1 BF_1.Temp (initial setpoint 37), 2 BF_1.pH, 3 BF_2.Temp, 4 BF_9.Temp, 5 to 7 calculated loops.
+''' answers, BF320 a controller that is its own UA server; loops 1 BF_1.Temp (initial setpoint 37), 2 BF_1.pH,
+''' 3 BF_2.Temp, 4 BF_9.Temp, 5 to 7 calculated loops, 8 BF320.Loop1 (its Temp).
 ''' Start() runs the logger on it as the program's start does.
 ''' </summary>
 Friend Class Batch
@@ -28,7 +29,8 @@ Friend Class Batch
         Plant.Reload()
         Item("BF_1.Temp.Units").ItemValue = "degC"
         Item("BF_2.Temp.Units").ItemValue = "degC"
-        For Each pv As String In {"BF_1.Temp", "BF_1.pH", "BF_2.Temp"}
+        Item("BF320.Loop1.Units").ItemValue = "degC"
+        For Each pv As String In {"BF_1.Temp", "BF_1.pH", "BF_2.Temp", "BF320.Loop1"}
             Plant.Write(pv & ".SP", 30.5)
             Item(pv & ".PV").ItemValue = 30.5
         Next
@@ -36,7 +38,7 @@ Friend Class Batch
         Setup.CreateDb(Name, "Batch")
         Setup.AddDb(New DbSetup.Batch With {.BatchName = Name, .Description = "", .Owner = "test", .DataLogInterval = 4, .DateTime = Date.Now}, Name, "Batch")
         Setup.AddDb(New DbSetup.EFT With {.StartTime = Date.Now.AddHours(-1), .EndTime = #1/1/1800#}, Name, "EFT")
-        For Each eq As String() In {({"BF_1", "NBS.R320TCP.1"}), ({"BF_2", "opc.tcp://localhost:4840"}), ({"BF_9", "opc.tcp://localhost:4999"})}
+        For Each eq As String() In {({"BF_1", "NBS.R320TCP.1"}), ({"BF_2", "opc.tcp://localhost:4840"}), ({"BF_9", "opc.tcp://localhost:4999"}), ({"BF320", "opc.tcp://127.0.0.1:4840/"})}
             Setup.AddDb(New DbSetup.Equipment With {.EquipmentName = eq(0), .OPCServerName = eq(1), .Description = "", .UserName = "test"}, Name, "Equipment")
         Next
         AddLoop("BF_1", "Temp", 1, 37)
@@ -46,6 +48,7 @@ Friend Class Batch
         For Each calc As String In {"Calc1", "Calc2", "Calc3"}
             Setup.AddDb(New DbSetup.Loops With {.LoopName = calc, .AliasName = calc, .UserName = "test"}, Name, "Loops")
         Next
+        AddLoop("BF320", "Loop1", 4, Nothing, "ControlMode", "ControlModeEnum", "Primary1")
         If program IsNot Nothing Then
             For Each p As DbSetup.Program In program
                 Setup.AddDb(p, Name, "Program")
@@ -53,14 +56,15 @@ Friend Class Batch
         End If
     End Sub
 
-    ''' <summary>A loop with the items frmSelLoops gives a controller loop.</summary>
-    Private Sub AddLoop(ByVal eq As String, ByVal lp As String, ByVal eqID As Decimal, ByVal initial As Single?)
+    ''' <summary>A loop with the items frmSelLoops gives a controller loop (mode, control mode and direction as it names them).</summary>
+    Private Sub AddLoop(ByVal eq As String, ByVal lp As String, ByVal eqID As Decimal, ByVal initial As Single?,
+                        Optional ByVal mode As String = "Mode", Optional ByVal cm As String = "CtrlMode", Optional ByVal primary As String = "Primary")
         Dim t As String = eq & "." & lp & "."
         Setup.AddDb(New DbSetup.Loops With {.LoopName = lp, .AliasName = eq & " " & lp, .UserName = "test", .EquipmentID = eqID, .InitialSetpoint = initial,
-            .OPCServerTagPV = t & "PV", .OPCServerTagSP = t & "SP", .OPCServerTagOUT = t & "OU", .OPCServerTagMODE = t & "Mode", .OPCServerTagUNITS = t & "Units",
+            .OPCServerTagPV = t & "PV", .OPCServerTagSP = t & "SP", .OPCServerTagOUT = t & "OU", .OPCServerTagMODE = t & mode, .OPCServerTagUNITS = t & "Units",
             .OPCServerTagProp = t & "PGain", .OPCServerTagIntegral = t & "IGain", .OpcServerTagDerivative = t & "DGain", .OPCServerTagDeadBand = t & "DeadBand",
-            .OPCServerTagTotalizer = t & "Total", .OPCServerTagControlMode = t & "CtrlMode", .OPCServerTagSPL = t & "SPLowLim", .OPCServerTagSPH = t & "SPHighLim",
-            .Unused1 = t & "Primary"}, Name, "Loops")
+            .OPCServerTagTotalizer = t & "Total", .OPCServerTagControlMode = t & cm, .OPCServerTagSPL = t & "SPLowLim", .OPCServerTagSPH = t & "SPHighLim",
+            .Unused1 = t & primary}, Name, "Loops")
     End Sub
 
     ''' <summary>Starts logging the batch as the program's start does (`run`).</summary>

@@ -9,10 +9,12 @@ Public Class LoggerTests
     <Fact>
     Public Sub LogsEachLoopFromItsServerAtTheBatchInterval()
         Using b As New Batch()
+            Plant.Write("BF320.Loop1.PGain", 1.5)
+            Plant.Write("BF320.Loop1.DeadBand", 0.25)
             b.Start()
-            Batch.Until(Function() b.Value(1, "Quality") = "Good" And b.Value(3, "Quality") = "Good")
-            ' DA loop (14 items) and UA loop (5 items) each get their own server values.
-            For Each lp As Integer In {1, 3}
+            Batch.Until(Function() b.Value(1, "Quality") = "Good" And b.Value(3, "Quality") = "Good" And b.Value(8, "Quality") = "Good")
+            ' DA loop (14 items), UA loop (5 items) and the UA controller's loop (14 items) each get their own server values.
+            For Each lp As Integer In {1, 3, 8}
                 Assert.Equal(30.5!, b.Value(lp, "PV"))
                 Assert.Equal(30.5!, b.Value(lp, "SP"))
                 Assert.Equal("Auto", b.Value(lp, "Mode"))
@@ -25,6 +27,8 @@ Public Class LoggerTests
             Dim gap As Double = (times.Last() - times(1)).TotalSeconds / (times.Length - 2)
             Assert.InRange(gap, 3.0, 5.5)
             Assert.Contains(b.Rows("DataLog"), Function(r) r("LoopID") = 3 AndAlso r("PV") = 30.5)
+            Assert.Contains(b.Rows("DataLog"), Function(r) r("LoopID") = 8 AndAlso r("PV") = 30.5 AndAlso r("Mode") = "Auto" AndAlso r("ControlMode") = 1 AndAlso
+                                                           r("Proportional") = 1.5 AndAlso r("DeadBand") = 0.25 AndAlso r("SPH") = 100)
             Assert.DoesNotContain(b.Rows("DataLog"), Function(r) r("LoopID") = 4)
         End Using
     End Sub
@@ -51,6 +55,15 @@ Public Class LoggerTests
 
             Batch.Until(Function() b.Value(1, "SP") = 37 And b.Value(3, "SP") = 25 And b.Value(1, "Proportional") = 2.5 And
                                   b.Value(1, "ControlMode") = 0 And b.Value(1, "Unused1") = 1)
+
+            ' The UA controller's loop: each write reaches its item.
+            b.Logger.ChangeSetpoint(8, 28)
+            b.Logger.ChangePGain(8, 3.5)
+            b.Logger.ChangeDBGain(8, 0.5)
+            b.Logger.ChangeCntrlMode(8, 0)
+            b.Logger.ChangeDirection(8, 1)
+            Assert.Equal({28.0, 3.5, 0.5, 0S, True}, {Batch.Item("BF320.Loop1.SP").ItemValue, Batch.Item("BF320.Loop1.PGain").ItemValue,
+                         Batch.Item("BF320.Loop1.DeadBand").ItemValue, Batch.Item("BF320.Loop1.ControlModeEnum").ItemValue, Batch.Item("BF320.Loop1.Primary1").ItemValue})
         End Using
     End Sub
 
@@ -97,14 +110,19 @@ Public Class LoggerTests
             b.Start()
             Assert.True(b.Logger.LockController(1, True))
             Assert.True(CBool(Batch.Item("BF_1.Lock").ItemValue))
-            ' Each connection writes its own controllers' rows: BF_1 (DA) and BF_2 (UA) in their own refreshes.
-            Batch.Until(Function() b.Rows("Equipment")(0)("Locked") = True AndAlso b.Rows("Equipment")(1)("Name").ToString() <> "")
+            Assert.True(b.Logger.LockController(4, True))
+            Assert.True(CBool(Batch.Item("BF320.OITLocked").ItemValue))
+            ' Each connection writes its own controllers' rows: BF_1 (DA), BF_2 and BF320 (UA) in their own refreshes.
+            Batch.Until(Function() b.Rows("Equipment")(0)("Locked") = True AndAlso b.Rows("Equipment")(1)("Name").ToString() <> "" AndAlso b.Rows("Equipment")(3)("Locked") = True)
             Dim eq As DataRow() = b.Rows("Equipment")
-            Assert.Equal({"True", "BF_1", "1.0", "1.0", "Simulated"}, {eq(0)("DeviceLockable").ToString(), eq(0)("Name"), eq(0)("SoftVer"), eq(0)("CtrlVer"), eq(0)("Type")})
+            For Each i As Integer In {0, 3}
+                Assert.Equal({"True", eq(i)("EquipmentName"), "1.0", "1.0", "Simulated"}, {eq(i)("DeviceLockable").ToString(), eq(i)("Name"), eq(i)("SoftVer"), eq(i)("CtrlVer"), eq(i)("Type")})
+            Next
             Assert.Equal({"BF_2", "1.0"}, {eq(1)("Name"), eq(1)("SoftVer")})
 
             b.Logger.LockAllControllers(False)
             Assert.False(CBool(Batch.Item("BF_1.Lock").ItemValue))
+            Assert.False(CBool(Batch.Item("BF320.OITLocked").ItemValue))
             b.Logger.LockController(1, True)
             b.Logger.ReleaseSupvControl()
             Assert.False(CBool(Batch.Item("BF_1.Lock").ItemValue))

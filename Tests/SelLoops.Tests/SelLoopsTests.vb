@@ -31,7 +31,7 @@ Public Class SelLoopsTests
                 Dim frm As frmSelLoops = Open(recipe, "Recipe")
                 Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC"), grid As DataGridView = Member(Of DataGridView)(frm, "dgvLoops")
                 Node(tv, Svr).Expand()
-                Assert.Equal({"BF_1", "BF_2"}, Node(tv, Svr).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
+                Assert.Equal({"BF_1", "BF_2", "BF320"}, Node(tv, Svr).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
                 Assert.Equal({"Temp", "pH", "DO", "Agit"}, Node(tv, Svr & "\BF_1").Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
 
                 Press(tv, Node(tv, Svr & "\BF_1\Temp"))
@@ -101,31 +101,48 @@ Public Class SelLoopsTests
     <Fact>
     Public Sub AddsAThirdPartyLoopOfARecipeFromTheItemsOfAListedOpcUaServer()
         Dim recipe As String = Db.NewRecipe()
-        Dim listFile As String = Path.Combine("C:", "BioCommand", "OPCUASvrList.xml")
-        Dim saved As Byte() = If(File.Exists(listFile), File.ReadAllBytes(listFile), Nothing)
-        File.Delete(listFile)
-        Call New UASvrList(listFile).AddSvr(New UASettingsParameters With {.EqpName = "SimUA", .EndPointUrl = "opc.tcp://localhost:4840", .SecurityPolicy = "None", .MsgSecurityMode = "None", .AuthAnonymous = True})
-        Try
-            Sta(Sub()
-                    Dim frm As frmSelLoops = Open(recipe, "Recipe")
-                    Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC")
-                    Node(tv, "OPC UA Servers\SimUA").Expand()
-                    Assert.Equal({"BF_1", "BF_2"}, Node(tv, "OPC UA Servers\SimUA").Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
-                    For Each item As String In {"PV", "SP"}
-                        Dim n As TreeNode = Node(tv, "OPC UA Servers\SimUA\BF_1\pH\" & item)
-                        Press(tv, n)
-                        Drop(Member(Of TextBox)(frm, "txt" & item), CStr(n.Tag))
-                    Next
-                    Member(Of TextBox)(frm, "txtLpName").Text = "UA pH"
-                    Member(Of Button)(frm, "btnAddItems").PerformClick()
-                    frm.Close()
-                End Sub)
-        Finally
-            If saved Is Nothing Then File.Delete(listFile) Else File.WriteAllBytes(listFile, saved)
-        End Try
+        WithUaServer(New UASettingsParameters With {.EqpName = "SimUA", .EndPointUrl = "opc.tcp://localhost:4840", .SecurityPolicy = "None", .MsgSecurityMode = "None", .AuthAnonymous = True},
+            Sub()
+                Dim frm As frmSelLoops = Open(recipe, "Recipe")
+                Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC")
+                Node(tv, "OPC UA Servers\SimUA").Expand()
+                Assert.Equal({"BF_1", "BF_2", "BF320"}, Node(tv, "OPC UA Servers\SimUA").Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
+                For Each item As String In {"PV", "SP"}
+                    Dim n As TreeNode = Node(tv, "OPC UA Servers\SimUA\BF_1\pH\" & item)
+                    Press(tv, n)
+                    Drop(Member(Of TextBox)(frm, "txt" & item), CStr(n.Tag))
+                Next
+                Member(Of TextBox)(frm, "txtLpName").Text = "UA pH"
+                Member(Of Button)(frm, "btnAddItems").PerformClick()
+                frm.Close()
+            End Sub)
         Dim lp As DataRow = Db.Rows("RecipeDatabase", "Loops", recipe).Single()
         Assert.Equal({"UA pH", "BF_1.pH.PV", "BF_1.pH.SP"}, {lp("LoopName"), lp("OPCServerTagIDPV"), lp("OPCServerTagIDSP")})
         Dim eq As DataRow = Db.Equipment("RecipeDatabase", lp("EquipmentID"))
         Assert.Equal({"SimUA", "opc.tcp://localhost:4840"}, {eq("EquipmentName"), eq("OPCServer")})
+    End Sub
+
+    <Fact>
+    Public Sub ListsTheLoopsOfAnOpcUaControllerByAliasAndAddsOneToABatchAndAllToARecipe()
+        Dim batch As String = Db.NewBatch(), recipe As String = Db.NewRecipe()
+        Const Ctl As String = "OPC UA Servers\BF320"
+        WithUaServer(UaController(),
+            Sub()
+                For Each target As String() In {({batch, "Batch", Ctl & "\pH"}), ({recipe, "Recipe", Ctl})}
+                    Dim frm As frmSelLoops = Open(target(0), target(1))
+                    Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC")
+                    Node(tv, Ctl).Expand()
+                    Assert.Equal({"Temp", "pH"}, Node(tv, Ctl).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
+                    Press(tv, Node(tv, target(2)))
+                    Member(Of Button)(frm, "btnAddNBS").PerformClick()
+                    frm.Close()
+                Next
+            End Sub)
+        Dim lp As DataRow = Db.Rows(batch, "Loops").Single()
+        Assert.Equal({"Loop2", "pH_BF320", "BF320.Loop2.PV", "BF320.Loop2.ControlMode", "BF320.Loop2.ControlModeEnum", "BF320.Loop2.Primary1"},
+                     {lp("LoopName"), lp("AliasName"), lp("OPCServerTagIDPV"), lp("OPCServerTagIDMODE"), lp("OPCServerTagIDCM"), lp("Unused1")})
+        Dim eq As DataRow = Db.Equipment(batch, lp("EquipmentID"))
+        Assert.Equal({"BF320", "opc.tcp://127.0.0.1:4840/"}, {eq("EquipmentName"), eq("OPCServer")})
+        Assert.Equal({"Temp_BF320", "pH_BF320"}, Db.Rows("RecipeDatabase", "Loops", recipe).Select(Function(r) r("AliasName")))
     End Sub
 End Class

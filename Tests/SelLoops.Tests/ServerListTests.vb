@@ -63,6 +63,32 @@ Public Class ServerListTests
     End Sub
 
     <Fact>
+    Public Sub AddsAControllerByItsIpAddressUnderItsOwnName()
+        Sta(Sub()
+                Dim frm As New frmSvrMgr()
+                frm.Show()
+                Dim name As String = ""
+                Answering(Function(f)
+                              If Not TypeOf f Is UASettings Then Return False
+                              Member(Of TabControl)(f, "tabEqType").SelectedIndex = 0
+                              Member(Of TextBox)(f, "TxtIPaddress").Text = "127.0.0.1"
+                              Member(Of Button)(f, "btnTest").PerformClick()
+                              name = Member(Of TextBox)(f, "TxtEqpName").Text
+                              Member(Of Button)(f, "BtnOK").PerformClick()
+                              Return True
+                          End Function, Sub() Member(Of Button)(frm, "btnAdd").PerformClick())
+                Assert.Equal("BF320", name)
+                Dim saved As UASettingsParameters = New UASvrList(ListFile).Item("BF320")
+                Assert.Equal({"opc.tcp://127.0.0.1:4840/", "opc.tcp://127.0.0.1:4840/"}, {saved.IPadd, saved.EndPointUrl})
+                Assert.True(saved.LanvezaEquip)
+                Assert.False(saved.AuthAnonymous)
+                Member(Of ListBox)(frm, "lstServers").SelectedIndex = 0
+                Assert.False(Member(Of Button)(frm, "btnEdit").Visible)
+                frm.Close()
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ABadUrlShowsTheConnectionErrorAndAddsNothing()
         Sta(Sub()
                 Dim frm As New frmSvrMgr()

@@ -36,6 +36,25 @@ Friend Module Ui
         If err IsNot Nothing Then Throw New Exception(err.Message, err)
     End Sub
 
+    ''' <summary>Runs the body as Sta does, with only this entry in the OPC UA server list; then puts the list back.</summary>
+    Sub WithUaServer(ByVal entry As UASettingsParameters, ByVal body As Action)
+        Dim listFile As String = Path.Combine("C:", "BioCommand", "OPCUASvrList.xml")
+        Dim saved As Byte() = If(File.Exists(listFile), File.ReadAllBytes(listFile), Nothing)
+        File.Delete(listFile)
+        Call New UASvrList(listFile).AddSvr(entry)
+        Try
+            Sta(body)
+        Finally
+            If saved Is Nothing Then File.Delete(listFile) Else File.WriteAllBytes(listFile, saved)
+        End Try
+    End Sub
+
+    ''' <summary>The simulated controller that is its own OPC UA server, as frmSvrMgr adds it by its IP address.</summary>
+    Function UaController() As UASettingsParameters
+        Return New UASettingsParameters With {.EqpName = "BF320", .LanvezaEquip = True, .IPadd = "opc.tcp://127.0.0.1:4840/", .EndPointUrl = "opc.tcp://127.0.0.1:4840/",
+                                              .SecurityPolicy = "Basic256", .MsgSecurityMode = "Sign & Encrypt", .UAUserName = "OPCClient"}
+    End Function
+
     ''' <summary>The node at a tree path such as "Local Servers\NBS.R320TCP.1\BF_1".</summary>
     Function Node(ByVal tv As TreeView, ByVal path As String) As TreeNode
         Dim nodes As TreeNodeCollection = tv.Nodes, n As TreeNode = Nothing

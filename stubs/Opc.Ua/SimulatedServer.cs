@@ -1,8 +1,9 @@
 // Stand-in for an OPC UA server (the devices are not to be had here): an in-process server that
-// serves the simulated plant (stubs/Plant) as Objects/<Unit>/<Loop>/<item>, with node ids
-// "ns=2;s=/Root/<Unit>/<Loop>/<item>". It answers only at its endpoint urls (opc.tcp on
-// localhost / 127.0.0.1), keeps each value read or written as a history sample, and gives a loop's
-// PV and SP an EngineeringUnits property when the loop's Units item holds a unit.
+// serves the simulated plant (stubs/Plant) as Objects/<Unit>/<Loop>/<item> (a controller of its own OPC UA
+// layout as Objects/<Unit>/Loop<N>/<item>), with node ids "ns=2;s=/Root/<Unit>/<Loop>/<item>". It answers
+// only at its endpoint urls (opc.tcp on localhost / 127.0.0.1), keeps each value read or written as a
+// history sample, and gives a loop's PV and SP an EngineeringUnits property when the loop's Units item
+// holds a unit.
 using System;
 using System.Collections.Generic;
 using System.Linq;

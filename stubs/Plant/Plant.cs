@@ -42,10 +42,22 @@ namespace SimulatedPlant
                     Add(all, unit + "." + name, new clsNBSOPCItem(name), "1.0");
                 foreach (string name in new[] { "Type", "VesselType" })
                     Add(all, unit + "." + name, new clsNBSOPCItem(name), "Simulated");
-                Add(all, unit + ".VesselSize", new clsNBSOPCItem("VesselSize"), "5 L");
+                Add(all, unit + ".VesselSize", new clsNBSOPCItem("VesselSize"), 5.0);
+                // A controller on the OPC UA port (4840) serves its loops in its own layout: folders Loop<N> named by
+                // an AliasName item, with ControlMode, ControlModeEnum and Primary1 for Mode, CtrlMode and Primary.
+                bool ua = ctrl.TCPPort == 4840;
                 foreach (clsQUAVOVEXLoop loop in ctrl.Loops.Values)
+                {
+                    string folder = unit + "." + (ua ? "Loop" + loop.LoopNum : loop.LoopName) + ".";
                     foreach (clsNBSOPCItem item in loop.OPCItems.Values)
-                        Add(all, unit + "." + loop.LoopName + "." + item.Name, item, Initial(item));
+                        Add(all, folder + item.Name, item, Initial(item));
+                    if (!ua)
+                        continue;
+                    Add(all, folder + "AliasName", new clsNBSOPCItem("AliasName"), loop.LoopName);
+                    all[folder + "ControlMode"] = loop.GetOPCItem("Mode");
+                    all[folder + "ControlModeEnum"] = loop.GetOPCItem("CtrlMode");
+                    all[folder + "Primary1"] = loop.GetOPCItem("Primary");
+                }
             }
             lock (Sync)
             {
