@@ -1308,6 +1308,14 @@ Public Class frmAsgnEq
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDOUT").Value = Equipment & "." & LpName & ".OU"
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDMODE").Value = Equipment & "." & LpName & ".Mode"
                 dgvLoops.Rows(iRow).Cells("OPCServerTagIDUNITS").Value = Equipment & "." & LpName & ".Units"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDP").Value = Equipment & "." & LpName & ".PGain"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDI").Value = Equipment & "." & LpName & ".IGain"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDD").Value = Equipment & "." & LpName & ".DGain"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDDB").Value = Equipment & "." & LpName & ".DeadBand"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDCM").Value = Equipment & "." & LpName & ".ControlModeEnum"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDTotal").Value = Equipment & "." & LpName & ".Total"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDSPL").Value = Equipment & "." & LpName & ".SPLowLim"
+                dgvLoops.Rows(iRow).Cells("OPCServerTagIDSPH").Value = Equipment & "." & LpName & ".SPHighLim"
                 ' The OPCServer cell is not set on this route, so it keeps whatever it had.
                 dgvLoops.Rows(iRow).Cells("Unused1").Value = Equipment & "." & LpName & ".Primary1"
                 dgvLoops.Rows(iRow).Cells("AliasName").Value = AliasName

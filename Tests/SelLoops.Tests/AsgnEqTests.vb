@@ -63,8 +63,8 @@ Public Class AsgnEqTests
         Assert.Equal({"Temp", "pH"}, loops.Select(Function(r) r("AliasName")))
         For Each lp As DataRow In loops
             Dim n As String = "BF320." & CStr(lp("LoopName")) & "."
-            Assert.Equal({"BF320", n & "PV", n & "Mode", n & "Primary1"},
-                         {Db.Equipment("RecipeDatabase", lp("EquipmentID"))("EquipmentName"), lp("OPCServerTagIDPV"), lp("OPCServerTagIDMODE"), lp("Unused1")})
+            Assert.Equal({"BF320", n & "PV", n & "Mode", n & "ControlModeEnum", n & "Total", n & "Primary1"},
+                         {Db.Equipment("RecipeDatabase", lp("EquipmentID"))("EquipmentName"), lp("OPCServerTagIDPV"), lp("OPCServerTagIDMODE"), lp("OPCServerTagIDCM"), lp("OPCServerTagIDTotal"), lp("Unused1")})
         Next
     End Sub
 End Class
