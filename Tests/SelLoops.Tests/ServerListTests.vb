@@ -3,18 +3,6 @@
 ''' to the simulated OPC UA server (stubs/Opc.Ua, opc.tcp://localhost:4840).
 ''' </summary>
 Public Class ServerListTests
-    Implements IDisposable
-
-    Private Shared ReadOnly ListFile As String = Path.Combine("C:", "BioCommand", "OPCUASvrList.xml")
-    Private ReadOnly mbSaved As Byte() = If(File.Exists(ListFile), File.ReadAllBytes(ListFile), Nothing)
-
-    Public Sub New()
-        File.Delete(ListFile)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If mbSaved Is Nothing Then File.Delete(ListFile) Else File.WriteAllBytes(ListFile, mbSaved)
-    End Sub
 
     ''' <summary>In the settings dialog: the url, policy and mode, then Test; then OK when the test passed, else Cancel.</summary>
     Private Shared Function Settings(ByVal url As String, ByVal policy As String, ByVal mode As String, ByVal status As List(Of String)) As Func(Of Form, Boolean)
@@ -32,7 +20,7 @@ Public Class ServerListTests
 
     <Fact>
     Public Sub AddsEditsAndRemovesAServerTestedOnTheSimulatedServer()
-        Sta(Sub()
+        WithUaServer(Nothing, Sub()
                 Dim frm As New frmSvrMgr()
                 frm.Show()
                 Dim lst As ListBox = Member(Of ListBox)(frm, "lstServers")
@@ -41,7 +29,7 @@ Public Class ServerListTests
                 Answering(Settings("opc.tcp://localhost:4840", "Basic256", "SignAndEncrypt", status), Sub() Member(Of Button)(frm, "btnAdd").PerformClick())
                 Assert.Equal(1, lst.Items.Count)
                 Dim name As String = CStr(lst.Items(0))
-                Dim saved As UASettingsParameters = New UASvrList(ListFile).Item(name)
+                Dim saved As UASettingsParameters = New UASvrList(UaListFile).Item(name)
                 Assert.Equal("|" & name & "|" & saved.UADesc, status(0))
                 Assert.NotEmpty(saved.UADesc)
                 Assert.Equal("opc.tcp://localhost:4840", saved.EndPointUrl)
@@ -49,7 +37,7 @@ Public Class ServerListTests
 
                 lst.SelectedIndex = 0
                 Answering(Settings("opc.tcp://127.0.0.1:4840", "None", "None", status), Sub() Member(Of Button)(frm, "btnEdit").PerformClick())
-                Dim list As New UASvrList(ListFile)
+                Dim list As New UASvrList(UaListFile)
                 Assert.Equal(1, list.Count())
                 Assert.Equal({"opc.tcp://127.0.0.1:4840", "None"}, {list.Items().Single().EndPointUrl, list.Items().Single().SecurityPolicy})
 
@@ -57,14 +45,14 @@ Public Class ServerListTests
                 Dim asked As List(Of String) = Answering(Reply(DialogResult.OK), Sub() Member(Of Button)(frm, "btnRmv").PerformClick())
                 Assert.Single(asked)
                 Assert.Equal(0, lst.Items.Count)
-                Assert.Equal(0, New UASvrList(ListFile).Count())
+                Assert.Equal(0, New UASvrList(UaListFile).Count())
                 frm.Close()
             End Sub)
     End Sub
 
     <Fact>
     Public Sub AddsAControllerByItsIpAddressUnderItsOwnName()
-        Sta(Sub()
+        WithUaServer(Nothing, Sub()
                 Dim frm As New frmSvrMgr()
                 frm.Show()
                 Dim name As String = ""
@@ -78,7 +66,7 @@ Public Class ServerListTests
                               Return True
                           End Function, Sub() Member(Of Button)(frm, "btnAdd").PerformClick())
                 Assert.Equal("BF320", name)
-                Dim saved As UASettingsParameters = New UASvrList(ListFile).Item("BF320")
+                Dim saved As UASettingsParameters = New UASvrList(UaListFile).Item("BF320")
                 Assert.Equal({"opc.tcp://127.0.0.1:4840/", "opc.tcp://127.0.0.1:4840/"}, {saved.IPadd, saved.EndPointUrl})
                 Assert.True(saved.LanvezaEquip)
                 Assert.False(saved.AuthAnonymous)
@@ -90,14 +78,14 @@ Public Class ServerListTests
 
     <Fact>
     Public Sub ABadUrlShowsTheConnectionErrorAndAddsNothing()
-        Sta(Sub()
+        WithUaServer(Nothing, Sub()
                 Dim frm As New frmSvrMgr()
                 frm.Show()
                 Dim status As New List(Of String)
                 Answering(Settings("opc.tcp://localhost:4999", "None", "None", status), Sub() Member(Of Button)(frm, "btnAdd").PerformClick())
                 Assert.StartsWith("Connection Failed, Error- ", status.Single())
                 Assert.Equal(0, Member(Of ListBox)(frm, "lstServers").Items.Count)
-                Assert.False(File.Exists(ListFile))
+                Assert.False(File.Exists(UaListFile))
                 frm.Close()
             End Sub)
     End Sub

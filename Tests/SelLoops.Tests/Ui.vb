@@ -36,16 +36,18 @@ Friend Module Ui
         If err IsNot Nothing Then Throw New Exception(err.Message, err)
     End Sub
 
-    ''' <summary>Runs the body as Sta does, with only this entry in the OPC UA server list; then puts the list back.</summary>
+    ''' <summary>The OPC UA server list the forms keep (C:\BioCommand\OPCUASvrList.xml).</summary>
+    Friend ReadOnly UaListFile As String = Path.Combine("C:", "BioCommand", "OPCUASvrList.xml")
+
+    ''' <summary>Runs the body as Sta does, with only this entry (none when Nothing) in the OPC UA server list; then puts the list back.</summary>
     Sub WithUaServer(ByVal entry As UASettingsParameters, ByVal body As Action)
-        Dim listFile As String = Path.Combine("C:", "BioCommand", "OPCUASvrList.xml")
-        Dim saved As Byte() = If(File.Exists(listFile), File.ReadAllBytes(listFile), Nothing)
-        File.Delete(listFile)
-        Call New UASvrList(listFile).AddSvr(entry)
+        Dim saved As Byte() = If(File.Exists(UaListFile), File.ReadAllBytes(UaListFile), Nothing)
+        File.Delete(UaListFile)
+        If entry IsNot Nothing Then Call New UASvrList(UaListFile).AddSvr(entry)
         Try
             Sta(body)
         Finally
-            If saved Is Nothing Then File.Delete(listFile) Else File.WriteAllBytes(listFile, saved)
+            If saved Is Nothing Then File.Delete(UaListFile) Else File.WriteAllBytes(UaListFile, saved)
         End Try
     End Sub
 
