@@ -1201,7 +1201,7 @@ Public Class frmAsgnEq
             If msDBType = "Batch" Then
                 moDB.GetDb(tblEquipment, msDBName, "Equipment")
             Else
-                moDB.GetDb(CType(miRecipeID, Decimal), tblEquipment, "RecipeDatabase", "Equipment")
+                moDB.GetDb(tblEquipment, "RecipeDatabase", "Equipment")
             End If
 
             ' Equipment is matched by name alone. The first row found supplies the ID, and nothing

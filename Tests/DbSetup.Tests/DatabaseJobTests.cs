@@ -80,12 +80,16 @@ namespace DbSetup.Tests
             Db.GetDb("DROP TABLE Email DROP TABLE Loops CREATE TABLE Loops (LoopID numeric(18, 0) IDENTITY(1,1) PRIMARY KEY, " +
                 "UserName nvarchar(100), LoopName nvarchar(100), AliasName nvarchar(100), InitialSetpoint float, EquipmentID numeric(18, 0), " +
                 "OPCServerTagIDSP nvarchar(255), OPCServerTagIDPV nvarchar(255), OPCServerTagIDOUT nvarchar(255), OPCServerTagIDMODE nvarchar(255), " +
-                "OPCServerTagIDUNITS nvarchar(255), InActive bit NOT NULL, LoopShutdownable bit NOT NULL, LoopShutdown bit NOT NULL, RecipeID numeric(18, 0) NOT NULL)",
+                "OPCServerTagIDUNITS nvarchar(255), InActive bit NOT NULL, LoopShutdownable bit NOT NULL, LoopShutdown bit NOT NULL, RecipeID numeric(18, 0) NOT NULL) " +
+                "INSERT INTO Loops (LoopName, InActive, LoopShutdownable, LoopShutdown, RecipeID) VALUES ('Old', 0, 0, 0, 1)",
                 new DataTable(), Recipe);
             Assert.Equal(Success, Db.AddDb(new DbSetup.Recipe { RecipeName = "R", UsedInBatch = true, DateTime = Start }, Recipe, "Recipe").SqlError);
 
             Assert.Equal(Success, Db.TroubleshootDb(Recipe, "Recipe").SqlError);
-            Assert.Equal(28, Read(Recipe, "Loops").Columns.Count);
+            DataTable upgraded = Read(Recipe, "Loops");
+            Assert.Equal(28, upgraded.Columns.Count);
+            // The added columns of an older loop hold what the program writes there: '' (frmAsgnEq reads them as String).
+            Assert.Equal(Enumerable.Repeat((object)"", 13), upgraded.Rows[0].ItemArray.Skip(15));
             Assert.Equal(0, Read(Recipe, "Email").Rows.Count);
             Assert.All(Read(Recipe, "Recipe").Rows.Cast<DataRow>(), r => Assert.False((bool)r["UsedInBatch"]));
             Assert.Equal(Success, Db.AddDb(Loop("Temp", 1), Recipe, "Loops").SqlError);

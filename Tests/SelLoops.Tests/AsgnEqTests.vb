@@ -19,7 +19,9 @@ Public Class AsgnEqTests
     <Fact>
     Public Sub SavesALoopMovedToAnotherControllerOnCloseAndClearReloads()
         Dim recipe As String = RecipeOn("BF_1", "NBS.R320TCP.1", "Temp", "pH")
-        Sta(Sub()
+        RecipeOn("SimUA", ThirdPartyUaServer().EndPointUrl)
+        WithUaServer(ThirdPartyUaServer(),
+            Sub()
                 Dim frm As New frmAsgnEq(recipe, "Recipe", Nothing)
                 frm.Show()
                 Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC"), grid As DataGridView = Member(Of DataGridView)(frm, "dgvLoops")
@@ -36,13 +38,18 @@ Public Class AsgnEqTests
 
                 Press(tv, Node(tv, svr & "\BF_2\Temp"))
                 Raise(tv, "OnDoubleClick", EventArgs.Empty)
+                ' A third-party OPC UA item that an earlier recipe registered, dropped onto the pH row.
+                Node(tv, "OPC UA Servers\SimUA").Expand()
+                Dim item As TreeNode = Node(tv, "OPC UA Servers\SimUA\BF_2\pH\PV")
+                Press(tv, item)
+                Drop(grid, CStr(item.Tag), grid.PointToScreen(grid.GetRowDisplayRectangle(1, False).Location + New Size(5, 5)))
                 frm.Close()
             End Sub)
         Dim loops As DataRow() = Db.Rows("RecipeDatabase", "Loops", recipe)
         Dim temp As DataRow = loops.Single(Function(r) CStr(r("LoopName")) = "Temp"), pH As DataRow = loops.Single(Function(r) CStr(r("LoopName")) = "pH")
         Assert.Equal({"BF_2", "Temp_2", "BF_2.Temp.PV", "BF_2.Temp.CtrlMode", "BF_2.Temp.Total", "BF_2.Temp.Primary"},
                      {Db.Equipment("RecipeDatabase", temp("EquipmentID"))("EquipmentName"), temp("AliasName"), temp("OPCServerTagIDPV"), temp("OPCServerTagIDCM"), temp("OPCServerTagIDTotal"), temp("Unused1")})
-        Assert.Equal({"pH_1", "BF_1.pH.PV"}, {pH("AliasName"), pH("OPCServerTagIDPV")})
+        Assert.Equal({"SimUA", "Objects.BF_2.pH.PV"}, {Db.Equipment("RecipeDatabase", pH("EquipmentID"))("EquipmentName"), pH("OPCServerTagIDPV")})
     End Sub
 
     <Fact>

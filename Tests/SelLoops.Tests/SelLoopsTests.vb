@@ -101,7 +101,7 @@ Public Class SelLoopsTests
     <Fact>
     Public Sub AddsAThirdPartyLoopOfARecipeFromTheItemsOfAListedOpcUaServer()
         Dim recipe As String = Db.NewRecipe()
-        WithUaServer(New UASettingsParameters With {.EqpName = "SimUA", .EndPointUrl = "opc.tcp://localhost:4840", .SecurityPolicy = "None", .MsgSecurityMode = "None", .AuthAnonymous = True},
+        WithUaServer(ThirdPartyUaServer(),
             Sub()
                 Dim frm As frmSelLoops = Open(recipe, "Recipe")
                 Dim tv As TreeView = Member(Of TreeView)(frm, "tvOPC")

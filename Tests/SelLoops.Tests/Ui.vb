@@ -57,6 +57,11 @@ Friend Module Ui
                                               .SecurityPolicy = "Basic256", .MsgSecurityMode = "Sign & Encrypt", .UAUserName = "OPCClient"}
     End Function
 
+    ''' <summary>The simulated plant's OPC UA server listed as a third-party server (not a controller of its own).</summary>
+    Function ThirdPartyUaServer() As UASettingsParameters
+        Return New UASettingsParameters With {.EqpName = "SimUA", .EndPointUrl = "opc.tcp://localhost:4840", .SecurityPolicy = "None", .MsgSecurityMode = "None", .AuthAnonymous = True}
+    End Function
+
     ''' <summary>The node at a tree path such as "Local Servers\NBS.R320TCP.1\BF_1".</summary>
     Function Node(ByVal tv As TreeView, ByVal path As String) As TreeNode
         Dim nodes As TreeNodeCollection = tv.Nodes, n As TreeNode = Nothing
