@@ -396,6 +396,7 @@ namespace DbSetup
                         {
                             dr[1] = rb.BatchName;
                             dr[2] = rb.Running;
+                            sqlInformation.NumberofRowsEffected += dataAdapter.Update(dataTable);
                         }
                     }
                     break;

@@ -206,6 +206,14 @@ namespace DbSetup.Tests
             Db.GetDb(ref al, 903m, Recipe, "Loops");
             Assert.Equal(new float?[] { 37.5f, 7f }, al.Cast<Loops>().Select(l => l.InitialSetpoint));
             Assert.Equal(2, Db.DeleteDb(903m, Recipe, "Loops").NumberofRowsEffected);
+
+            var running = new RunningBatches { BatchID = 904m, BatchName = batch };
+            Db.DeleteDb(running, Recipe, "RunningBatches");
+            Db.AddDb(running, Recipe, "RunningBatches");
+            running.Running = true;
+            Assert.Equal(1, Db.UpdateDb(running, Recipe, "RunningBatches").NumberofRowsEffected);
+            Db.GetDb(ref al, Recipe, "RunningBatches");
+            Assert.True(al.Cast<RunningBatches>().Single(r => r.BatchID == 904m).Running);
         }
 
         [Fact]
