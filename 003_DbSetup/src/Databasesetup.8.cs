@@ -528,6 +528,7 @@ namespace DbSetup
 				{
 					sqlInformation=CreateTables(databaseName,type);
 				}
+				conn.Close();
 				// Success is reported even if CreateTables or the upgrades above failed, because
 				// their results are not checked.
 				sqlInfo.SqlError=SqlInformation.SqlExceptionType.Success;
