@@ -73,7 +73,7 @@ namespace EvreRen.OPC.Client
             }
 
             var cascadeDomains = new List<string>();
-            foreach (var controllerLvl2 in AvailableDomainsAllUnits.Where(d => d.StartsWith(string.Format("Unit {0}", unitID))))
+            foreach (var controllerLvl2 in AvailableDomainsAllUnits.Where(d => d.StartsWith(string.Format("Unit {0}/", unitID))))
             {
                 // A three-part path such as "Unit 2/Reactor/TempCascade" yields "TempCascade".
                 // Paths with two parts or more than three are skipped.
@@ -212,7 +212,7 @@ namespace EvreRen.OPC.Client
                             var ext = ((char)(Convert.ToInt32('A') + i)).ToString(CultureInfo.InvariantCulture);
 
                             // some cascade controllers are missing external sections
-                            var externalDomain = AvailableDomainsAllUnits.FirstOrDefault(d => d.StartsWith(string.Format("Unit {0}", unitID)) && d.EndsWith("/External/External" + ext));
+                            var externalDomain = AvailableDomainsAllUnits.FirstOrDefault(d => d.StartsWith(string.Format("Unit {0}/", unitID)) && d.EndsWith("/External/External" + ext));
                             if (!string.IsNullOrEmpty(externalDomain))
                             {
                                 // retrieve all item ids/names within the domain
@@ -260,7 +260,7 @@ namespace EvreRen.OPC.Client
                             {
                                 var items = new List<string>();
                                 var ext = ((char)(Convert.ToInt32('A') + i)).ToString(CultureInfo.InvariantCulture);
-                                var internalDomain = AvailableDomainsAllUnits.FirstOrDefault(d => d.StartsWith(string.Format("Unit {0}", unitID)) && d.EndsWith("/Internal/Internal" + ext));
+                                var internalDomain = AvailableDomainsAllUnits.FirstOrDefault(d => d.StartsWith(string.Format("Unit {0}/", unitID)) && d.EndsWith("/Internal/Internal" + ext));
                                 if (!string.IsNullOrEmpty(internalDomain))
                                 {
                                     // The third argument is passed as true here, unlike the
@@ -304,7 +304,7 @@ namespace EvreRen.OPC.Client
                             var ext = ((char)(Convert.ToInt32('A') + i)).ToString(CultureInfo.InvariantCulture);
 
                             // some cascade controllers are missing offline sections
-                            var offlineDomain = AvailableDomainsAllUnits.FirstOrDefault(d => d.StartsWith(string.Format("Unit {0}", unitID)) && d.EndsWith("/Offline/Offline" + ext));
+                            var offlineDomain = AvailableDomainsAllUnits.FirstOrDefault(d => d.StartsWith(string.Format("Unit {0}/", unitID)) && d.EndsWith("/Offline/Offline" + ext));
                             if (!string.IsNullOrEmpty(offlineDomain))
                             {
                                 Client.BrowseItems(offlineDomain, ref items, true);
@@ -428,14 +428,14 @@ namespace EvreRen.OPC.Client
         {
             get
             {
-                if (AvailableSensorsUnit == null)
+                if (AvailableSensorsCategory == null)
                 {
                     GetAvailableSensorsUnits();
                 }
 
                 // The indices are the unit IDs of the sensors found in SensorCategory. They line
                 // up one-to-one with SensorTypes.
-                return AvailableSensorsUnit.Select(tuple => tuple.Item1).ToArray();
+                return AvailableSensorsCategory.Select(tuple => tuple.Item1).ToArray();
             }
         }
 
@@ -446,14 +446,14 @@ namespace EvreRen.OPC.Client
         {
             get
             {
-                if (AvailableSensorsUnit == null)
+                if (AvailableSensorsCategory == null)
                 {
                     GetAvailableSensorsUnits();
                 }
 
                 // These entries are the sensor descriptions, taken from the same cached list in
                 // the same order as SensorsIndices.
-                return AvailableSensorsUnit.Select(tuple => tuple.Item2).ToArray();
+                return AvailableSensorsCategory.Select(tuple => tuple.Item2).ToArray();
             }
         }
 
@@ -496,6 +496,11 @@ namespace EvreRen.OPC.Client
         /// Gets or sets the available sensors as Unit.
         /// </summary>
         private List<Tuple<int, string, string>> AvailableSensorsUnit { get; set; }
+
+        /// <summary>
+        /// Gets or sets the available sensors from the sensor category.
+        /// </summary>
+        private List<Tuple<int, string, string>> AvailableSensorsCategory { get; set; }
 
         /// <summary>
         /// The controller available from procedure.
@@ -657,8 +662,7 @@ namespace EvreRen.OPC.Client
             if (AvailableSensorsUnit == null)
             {
                 // This uses the full sensor scan of every unit, not the SensorCategory scan that
-                // SensorsIndices uses. Whichever of the two runs first fills the shared
-                // AvailableSensorsUnit cache.
+                // SensorsIndices uses. The two scans fill separate caches.
                 GetAvailableSensorsAllUnits();
             }
 
@@ -1132,8 +1136,8 @@ namespace EvreRen.OPC.Client
             timer.Restart();
 
             // get all sensors from selected category
-            AvailableSensorsUnit = new List<Tuple<int, string, string>>();
-            // This overwrites AvailableSensorsUnit, which is the same cache the all-units scan
+            AvailableSensorsCategory = new List<Tuple<int, string, string>>();
+            // This fills AvailableSensorsCategory, kept apart from the cache the all-units scan
             // fills, with entries from SensorCategory only.
             foreach (var unitID in this.Units)
             {
@@ -1148,7 +1152,7 @@ namespace EvreRen.OPC.Client
                     {
                         var description = sensorProperties.FirstOrDefault(p => p.ID == PropertyID.Description).Value.ToString();
                         // Item2 holds the sensor description and Item3 is always "u" in this scan.
-                        AvailableSensorsUnit.Add(new Tuple<int, string, string>(unit, description, "u"));
+                        AvailableSensorsCategory.Add(new Tuple<int, string, string>(unit, description, "u"));
                     }
                 }
             }

@@ -117,7 +117,7 @@ namespace EvreRen.OPC.Client.Tests
             Assert.False(empty.DeviceAvailableUnit(1, "Pump"));
             Assert.Empty(empty.Mediums);
 
-            var functions = new ClientFunctions(new UnitTreeClient()) { Units = new[] { 1, 2 } };
+            var functions = new ClientFunctions(new UnitTreeClient()) { Units = new[] { 1, 2, 10 } };
             Assert.True(functions.DeviceAvailableUnit(2, "Pump"));
             Assert.False(functions.DeviceAvailableUnit(1, "Tank"));
             Assert.True(functions.ControllerAvailableUnit(1, "Pump"));
@@ -154,7 +154,7 @@ namespace EvreRen.OPC.Client.Tests
         private class UnitTreeClient : ClientMockBase, IClientBase
         {
             private static readonly string[] Domains =
-                { "Unit 1/Pump", "Unit 1/Pump/Controller", "Unit 1/Reactor", "Unit 1/Reactor/TempCascade", "Unit 2/Pump", "Unit 2/Pump/Sensor" };
+                { "Unit 1/Pump", "Unit 1/Pump/Controller", "Unit 1/Reactor", "Unit 1/Reactor/TempCascade", "Unit 2/Pump", "Unit 2/Pump/Sensor", "Unit 10/Reactor", "Unit 10/Reactor/pHCascade" };
 
             public new bool BrowseDomains(string relativeUrl, ref List<string> list, bool deep = true, bool suppressError = false)
             {
