@@ -232,11 +232,11 @@ namespace EvreRen.OPC.Client.DA
         return BrowseCache(relativeUrl, browseFilter.all, ref list, deep, suppressError);
       }
 
-      if (relativeUrl != null)
+      if (Lookup.ContainsKey(relativeUrl ?? string.Empty))
       {
-        // The indexer throws KeyNotFoundException for an unknown path, while the branch and item
-        // browses return false instead. An empty string browses the root.
-        var itemId = Lookup[relativeUrl];
+        // An unknown path returns false, like the branch and item browses. Null or an empty
+        // string browses the root.
+        var itemId = Lookup[relativeUrl ?? string.Empty];
         return Browse(itemId, browseFilter.all, ref list, deep, suppressError);
       }
 
@@ -258,11 +258,10 @@ namespace EvreRen.OPC.Client.DA
         return BrowseCache(relativeUrl, browseFilter.branch, ref list, deep, suppressError);
       }
 
-      // ContainsKey throws ArgumentNullException for a null path, even though null is documented
-      // as the root.
-      if (Lookup.ContainsKey(relativeUrl))
+      // A null path is treated as the empty string, which is the root.
+      if (Lookup.ContainsKey(relativeUrl ?? string.Empty))
       {
-        var itemId = Lookup[relativeUrl];
+        var itemId = Lookup[relativeUrl ?? string.Empty];
         return Browse(itemId, browseFilter.branch, ref list, deep, suppressError);
       }
 
@@ -284,9 +283,9 @@ namespace EvreRen.OPC.Client.DA
         return BrowseCache(relativeUrl, browseFilter.item, ref list, deep, suppressError);
       }
 
-      if (Lookup.ContainsKey(relativeUrl))
+      if (Lookup.ContainsKey(relativeUrl ?? string.Empty))
       {
-        var itemId = Lookup[relativeUrl];
+        var itemId = Lookup[relativeUrl ?? string.Empty];
         return Browse(itemId, browseFilter.item, ref list, deep, suppressError);
       }
 
@@ -558,6 +557,16 @@ namespace EvreRen.OPC.Client.DA
       SubscriptionPingRate = 30000;
       Variables = new Dictionary<string, IVariable>();
 
+      if (server != null)
+      {
+        if (server.IsConnected)
+        {
+          server.Disconnect();
+        }
+
+        server.Dispose();
+      }
+
       // The server URL must be a valid absolute URI. The constructor throws otherwise, and that is
       // not caught here.
       server = new OpcDaServer(new Uri(ServerUrl))
@@ -590,9 +599,9 @@ namespace EvreRen.OPC.Client.DA
       // resolve names through it.
       CreateBrowseLookup();
 
-      // The group and subscription are created only once per client. Calling Init again keeps the
-      // existing MainSubscription but replaces the server and does not create a new group on it.
-      if (!browseOnly && MainSubscription == null)
+      // The subscription is created only once per client. Calling Init again keeps the existing
+      // MainSubscription and creates a new group on the new server.
+      if (!browseOnly)
       {
         subscriptionGroup = server.AddGroup("MainSubscription");
         subscriptionGroup.IsActive = true;
@@ -607,8 +616,11 @@ namespace EvreRen.OPC.Client.DA
           queue.Enqueue(e.Values);
         };
 
-        MainSubscription = new Subscription(this, "Main");
-        MainSubscription.ConnectionStateChanged += MainSubscriptionOnConnectionStateChanged;
+        if (MainSubscription == null)
+        {
+          MainSubscription = new Subscription(this, "Main");
+          MainSubscription.ConnectionStateChanged += MainSubscriptionOnConnectionStateChanged;
+        }
       }
 
       // Replaces any QuantityManager assigned before Init.
@@ -932,8 +944,8 @@ namespace EvreRen.OPC.Client.DA
           Logger.Error($"Write using group, '{ClientRequestHandle}' items '{string.Join(", ", names)}' exception, {exw.Message} {exw.InnerException?.Message}");
         }
 
-        // After both attempts fail, the result is the suppressError flag and not false.
-        return suppressError;
+        // After both attempts fail, the result is false.
+        return false;
       }
     }
 
@@ -945,7 +957,7 @@ namespace EvreRen.OPC.Client.DA
     public void ReadValues(string[] names, out object[] values)
     {
       // Names are sent as raw item ids, without the lookup translation used by Read.
-      var results = server.Read(names, new[] { TimeSpan.MaxValue });
+      var results = server.Read(names, Enumerable.Repeat(TimeSpan.MaxValue, names.Length).ToArray());
       values = results.Select(result => result.Value).ToArray();
     }
 
@@ -1095,8 +1107,8 @@ namespace EvreRen.OPC.Client.DA
           switch (filter)
           {
             case browseFilter.all:
-              // Unlike the other filters, this one returns raw item ids and not browse paths.
-              list.Add(element.ItemId);
+              // Maps the server item id back to the browse path, like the other filters.
+              list.Add(Lookup.FirstOrDefault(t => t.Value.Equals(element.ItemId)).Key);
               break;
             case browseFilter.branch:
               // A branch is anything that is not an item, or an item that also has children.
@@ -1157,8 +1169,11 @@ namespace EvreRen.OPC.Client.DA
                 // The delimiter is taken as the single character just before the element name
                 // inside its item id. For example, item id "Plant.Boiler1" with name "Boiler1"
                 // gives "."; the name must appear after at least one character.
-                var index = element.ItemId.IndexOf(element.Name, StringComparison.Ordinal);
-                Delimiter = element.ItemId.Substring(index - 1, 1);
+                var index = element.ItemId.LastIndexOf(element.Name, StringComparison.Ordinal);
+                if (index > 0)
+                {
+                  Delimiter = element.ItemId.Substring(index - 1, 1);
+                }
               }
             }
 
