@@ -139,9 +139,10 @@ namespace EvreRen.OPC.Client
                 .Permit(Trigger.UnsubscribeError, State.Error)
                 .OnExit(() => { });
 
-            // Exit permits no triggers, so it is terminal.
+            // Exit permits only Start, so a stopped subscription can be started again.
             stateMachine.Configure(State.Exit)
                 .OnEntry(OnExit, "Exit")
+                .Permit(Trigger.Start, State.Idle)
                 .OnExit(() => { });
 
             // Error always returns to Idle after a delay, which then re-subscribes. This gives
@@ -314,8 +315,8 @@ namespace EvreRen.OPC.Client
         }
 
         /// <summary>
-        /// The cancel and the subscribe are tried separately. If the cancel throws and
-        /// UnsubscribeError is fired, execution still continues into the subscribe step.
+        /// The cancel and the subscribe are tried separately. If the cancel throws,
+        /// UnsubscribeError is fired and the subscribe step is skipped.
         /// </summary>
         private void OnResubscribe()
         {
@@ -341,6 +342,7 @@ namespace EvreRen.OPC.Client
             {
                 Logger.Error("Client '" + client.ClientRequestHandle + "', unsubscribe exception '" + ex.Message + "'");
                 stateMachine.Fire(Trigger.UnsubscribeError);
+                return;
             }
 
             //

@@ -100,6 +100,10 @@ namespace EvreRen.OPC.Client.Tests
             Assert.True(WaitFor(() => { lock (changes) return changes.OfType<double>().Any(v => v > 0); }, 20));
             Assert.True(pv.QualityGood);
             client.Stop();
+            lock (changes) changes.Clear();
+            client.Start();
+            Assert.True(WaitFor(() => { lock (changes) return changes.OfType<double>().Any(v => v > 0); }, 20));
+            client.Stop();
             client.Term();
         }
 
