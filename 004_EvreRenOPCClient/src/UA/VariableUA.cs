@@ -81,11 +81,11 @@ namespace EvreRen.OPC.Client.UA
         // value of the variable, converted to the selected unit when needed; written without any conversion
         public object Value
         {
-            // The raw value is cast to double only when NeedsQuantityConversion is set, which
-            // GetProperties does for double values only; a non-double value arriving later would
-            // make this cast throw.
-            get => NeedsQuantityConversion
-                ? client.QuantityManager.DefaultToSelected(Quantity, (double)value)
+            // The raw value is converted only when NeedsQuantityConversion is set, which
+            // GetProperties does for double values only; a non-double or null value arriving
+            // later is returned unconverted.
+            get => NeedsQuantityConversion && value is double doubleValue
+                ? client.QuantityManager.DefaultToSelected(Quantity, doubleValue)
                 : value; // we want to short circuit this as it happens a lot
             set
             {
@@ -138,10 +138,9 @@ namespace EvreRen.OPC.Client.UA
                             if (propertyData.Value != null)
                             {
                                 // Maps the OPC-UA access level bits to the corresponding access rights.
-                                switch ((byte)propertyData.Value) {
-                                    // Only the two low bits are matched; any value with other bits
-                                    // set falls to the default and becomes Unknown, even when it
-                                    // is readable.
+                                switch ((byte)propertyData.Value & 3) {
+                                    // Only the two low bits are matched; other bits, such as the
+                                    // history bits, are ignored.
                                     case 0: // neither readable nor writeable
                                         AccessRights = AccessRightsType.Unknown;
                                         break;
