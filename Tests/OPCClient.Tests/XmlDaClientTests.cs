@@ -62,6 +62,9 @@ namespace EvreRen.OPC.Client.Tests
         public void WcfClientConnectsBrowsesReadsWritesAndSubscribes()
         {
             ConnectsBrowsesReadsWritesAndSubscribes(() => new ClientXMLDANEWBase(), "BF_2", "BF_2.Temp");
+            var unreachable = new ClientXMLDANEWBase();
+            unreachable.Init("Tests", "http://127.0.0.1:8099/", "Tests", "", "");
+            Assert.False(unreachable.Write("BF_2.Temp.SP", 40.0));
         }
     }
 }

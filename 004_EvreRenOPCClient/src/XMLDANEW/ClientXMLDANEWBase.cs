@@ -435,10 +435,10 @@ namespace EvreRen.OPC.Client.XMLDANEW
                 }
 
                 // This overload rethrows transport exceptions and sets the list to null when the
-                // client handle does not match; the ?[0] check handles the null case.
+                // client handle does not match; the check below handles the null and empty cases.
                 GetProperties(new[] { name }, out var opcItemProperties, false);
 
-                if (opcItemProperties?[0] != null)
+                if (opcItemProperties?.Count > 0 && opcItemProperties[0] != null)
                 {
                     var property = opcItemProperties[0];
                     // The array replaces all properties gathered so far, including the dynamic
@@ -1197,8 +1197,12 @@ namespace EvreRen.OPC.Client.XMLDANEW
                     }
                 } while (response == null && retryCount < 3);
 
-                // If all attempts fail, response stays null, nothing is logged here and ok stays
-                // true, so the call reports success.
+                // If all attempts fail, response stays null and ok is set to false.
+                if (response == null)
+                {
+                    ok = false;
+                }
+
                 if (response != null)
                 {
                     var replyBase = response.WriteResponse.WriteResult;
@@ -1536,12 +1540,13 @@ namespace EvreRen.OPC.Client.XMLDANEW
                             if (filter == browseFilter.all || filter == browseFilter.branch)
                             {
                                 list.Add(v.Path);
-                                if (deep)
-                                {
-                                    // The recursive call uses the default deep=true, so the whole
-                                    // subtree is walked once deep is set.
-                                    BrowseCache(v.Path, filter, ref list);
-                                }
+                            }
+
+                            if (deep)
+                            {
+                                // The recursive call uses the default deep=true, so the whole
+                                // subtree is walked once deep is set.
+                                BrowseCache(v.Path, filter, ref list);
                             }
                         }
                     }
