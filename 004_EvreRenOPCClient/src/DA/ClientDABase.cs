@@ -1215,12 +1215,13 @@ namespace EvreRen.OPC.Client.DA
               if (filter == browseFilter.all || filter == browseFilter.branch)
               {
                 list.Add(item.Path);
-                if (deep)
-                {
-                  // The nested call omits deep, so the optional default true applies, and it also
-                  // omits suppressError.
-                  BrowseCache(item.Path, filter, ref list);
-                }
+              }
+
+              if (deep)
+              {
+                // The nested call omits deep, so the optional default true applies, and it also
+                // omits suppressError.
+                BrowseCache(item.Path, filter, ref list);
               }
             }
             else if (filter == browseFilter.all || filter == browseFilter.item)

@@ -1197,10 +1197,11 @@ namespace EvreRen.OPC.Client.UA
                             if (filter == browseFilter.all || filter == browseFilter.branch)
                             {
                                 list.Add(variable.Path);
-                                if (deep)
-                                {
-                                    BrowseCache(variable.Path, filter, ref list);
-                                }
+                            }
+
+                            if (deep)
+                            {
+                                BrowseCache(variable.Path, filter, ref list);
                             }
                         }
                     }

@@ -1082,8 +1082,8 @@ namespace EvreRen.OPC.Client.XMLDA
 
     /// <summary>
     /// Lists the children of relativeUrl by matching ParentId against the parent's VariableId.
-    /// Entries with a Type are items; entries without one are branches. Recursion only goes into
-    /// branches that the filter accepts, so an item filter never descends below the first level.
+    /// Entries with a Type are items; entries without one are branches. A deep browse descends
+    /// into every branch, whatever the filter.
     /// </summary>
     private bool BrowseCache(string relativeUrl, browseFilter filter, ref List<string> list, bool deep = true,
       bool suppressError = false)
@@ -1109,13 +1109,13 @@ namespace EvreRen.OPC.Client.XMLDA
               if (filter == browseFilter.all || filter == browseFilter.branch)
               {
                 list.Add(variable.Path);
+              }
 
-                if (deep)
-                {
-                  // Recursive calls use the default filter flags except filter itself; deep stays
-                  // true by default.
-                  BrowseCache(variable.Path, filter, ref list);
-                }
+              if (deep)
+              {
+                // Recursive calls use the default filter flags except filter itself; deep stays
+                // true by default.
+                BrowseCache(variable.Path, filter, ref list);
               }
             }
           }
