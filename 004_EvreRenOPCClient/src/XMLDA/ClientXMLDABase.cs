@@ -817,8 +817,8 @@ namespace EvreRen.OPC.Client.XMLDA
 
     /// <summary>
     /// Writes all names in a single request; values must have at least names.Length entries. Item
-    /// errors and a wrong client handle make the result false unless suppressError is set, in which
-    /// case it is always true. Exceptions are logged and rethrown regardless.
+    /// errors and a wrong client handle make the result false. Exceptions are logged and rethrown
+    /// regardless.
     /// </summary>
     public bool Write(string[] names, object[] values, bool suppressError = false)
     {
@@ -909,7 +909,7 @@ namespace EvreRen.OPC.Client.XMLDA
         Logger.Error("Write exception client:'" + ClientRequestHandle + "' '" + string.Join(", ", names) + "', message:'" + exception.Message + "'");
         throw;
       }
-      return ok | suppressError;
+      return ok;
     }
 
     public void ReadValues(string[] names, out object[] values)
