@@ -1834,35 +1834,35 @@ Public Class frmAsgnEq
             UAServerUrl = "opc.tcp://" & IPAddr & ":" & Port & "/"
         End If
         If client.Init("CoreClient", UAServerUrl, "CoreClient", UserName, PW, False, Nothing, Nothing, uaSecMode, uaSecPolicy, authMode) Then
-            Dim erptnm As String = client.Information(2).Item2
-            Dim endpt As String = client.Information(3).Item2
-            Dim oname As String = Nothing
+            Dim appName As String = client.Information(2).Item2
+            Dim endpointAddress As String = client.Information(3).Item2
+            Dim ctrlName As String = Nothing
 
             domains = New System.Collections.Generic.List(Of String)
             client.BrowseDomains("Objects", domains, False, False)
             NBSserver = False
             If domains.Count > 0 Then
                 For i As Integer = 0 To domains.Count - 1
-                    oname = domains(i)
-                    oname = Strings.Right(oname, Len(oname) - 8)
-                    If IsNBSServer(Strings.Left(oname, 5)) Then
+                    ctrlName = domains(i)
+                    ctrlName = Strings.Right(ctrlName, Len(ctrlName) - 8)
+                    If IsNBSServer(Strings.Left(ctrlName, 5)) Then
                         NBSserver = True
-                        Result.Name = oname
+                        Result.Name = ctrlName
                         Exit For
                     End If
                 Next i
                 If NBSserver Then
                     'assumes there is ONLY one controller listed in the nodeset.
-                    Result.Desc = erptnm
-                    Result.EndPt = endpt
+                    Result.Desc = appName
+                    Result.EndPt = endpointAddress
                     Dim value As EvreRen.OPC.Client.ItemData = New EvreRen.OPC.Client.ItemData
-                    client.Read("Objects/" & oname & "/SoftwareVersion", value, _
+                    client.Read("Objects/" & ctrlName & "/SoftwareVersion", value, _
                                 False)
                     Result.SWVer = value.Value
                 Else
-                    Result.Name = erptnm
-                    Result.Desc = erptnm
-                    Result.EndPt = endpt
+                    Result.Name = appName
+                    Result.Desc = appName
+                    Result.EndPt = endpointAddress
                 End If
             End If
         Else
@@ -1909,27 +1909,27 @@ Public Class frmAsgnEq
                              EvreRen.OPC.Client.AuthenticationMode.UserNamePassword)
             Node.Nodes.Clear()
             If ok Then
-                Dim palias As Object
-                Dim loop1 As String
+                Dim loopPaths As Object
+                Dim loopPath As String
 
-                palias = New System.Collections.Generic.List(Of String)
+                loopPaths = New System.Collections.Generic.List(Of String)
 
                 ' Only domains under "Objects/<Server>" are listed. They are sorted so the loops
                 ' appear in a stable order.
-                client.BrowseDomains("Objects/" & Server, palias, False, False)
-                If palias.Count > 0 Then
-                    palias.sort()
-                    For k As Integer = 0 To palias.Count - 1
-                        loop1 = palias(k)
+                client.BrowseDomains("Objects/" & Server, loopPaths, False, False)
+                If loopPaths.Count > 0 Then
+                    loopPaths.sort()
+                    For k As Integer = 0 To loopPaths.Count - 1
+                        loopPath = loopPaths(k)
 
                         ' The loop name runs from the first "Loop" to the end. Example:
                         ' "Objects/Bio12/Loop_pH" gives "Loop_pH". It goes into Tag and must equal
                         ' the grid's LoopName for ChangeLanvezaUAEquipment to match.
-                        Dim LoopNm As Integer = InStr(loop1, "Loop")
+                        Dim LoopNm As Integer = InStr(loopPath, "Loop")
                         If LoopNm > 0 Then
-                            Dim lpname As String = Mid(loop1, LoopNm, Len(loop1) - LoopNm + 1)
+                            Dim lpname As String = Mid(loopPath, LoopNm, Len(loopPath) - LoopNm + 1)
                             Dim value As EvreRen.OPC.Client.ItemData = New EvreRen.OPC.Client.ItemData
-                            client.Read(loop1 & "/AliasName", value, _
+                            client.Read(loopPath & "/AliasName", value, _
                                         False)
                             ' Loops with an empty alias or "NONE" (any case) are not shown, so
                             ' they cannot be assigned from here.
@@ -1979,10 +1979,10 @@ Public Class frmAsgnEq
 
             ' Connection settings are looked up by the displayed server name. A name not in the
             ' list leaves the node empty.
-            Dim tobj As UASvrList = New UASvrList("C:\BioCommand\OPCUASvrList.xml")
+            Dim oSvrList As UASvrList = New UASvrList("C:\BioCommand\OPCUASvrList.xml")
             Dim sSettingsT As UASettingsParameters
 
-            sSettingsT = tobj.Item(Server)
+            sSettingsT = oSvrList.Item(Server)
             If sSettingsT Is Nothing Then
                 Node.Nodes.Clear()
                 tvOPC.Refresh()

@@ -2,7 +2,7 @@ Imports System.Drawing.Graphics
 Imports System.Drawing
 Imports System.Threading
 Imports NbsEventLogger
-Imports OpcDaNet
+Imports OPCDA.NET
 Imports EvreRen.OPC
 Imports EvreRen.OPC.Client
 Imports System.Xml
@@ -663,9 +663,9 @@ Public Class frmSelLoops
         Dim svrxml As UASvrList
         Dim svr As UASettingsParameters
         Dim bInit As Boolean
-        Dim modNumB As Integer = 3  'Sign and Encrypt
-        Dim polNumB As Integer = 2  'Basic256
-        Dim authMode As Integer = 1 'user
+        Dim iSecMode As Integer = SecurityMode.SignAndEncrypt
+        Dim iSecPolicy As Integer = SecurityPolicy.Basic256
+        Dim authMode As Integer = Frm_AuthenticationMode.FAM_USER
 
         Try
 
@@ -689,7 +689,7 @@ Public Class frmSelLoops
             'set this to where the certificate store is
             client.CertificateStoreBasePath = "%CommonApplicationData%\DASGIP\CertificateStores\"
 
-            bInit = client.Init("CoreClient", svr.IPadd, "CoreClient", "OPCClient", "YOUR_OPC_PASSWORD", False, Nothing, Nothing, modNumB, polNumB, authMode, Nothing, True, False)
+            bInit = client.Init("CoreClient", svr.IPadd, "CoreClient", "OPCClient", "YOUR_OPC_PASSWORD", False, Nothing, Nothing, iSecMode, iSecPolicy, authMode, Nothing, True, False)
             Node.Nodes.Clear()
 
             If bInit = True Then
@@ -746,8 +746,8 @@ Public Class frmSelLoops
             Dim dt As New DataTable
             Dim client As EvreRen.OPC.Client.UA.ClientUABase
             Dim strUrl, strUsr, strPsw, strSecPol As String
-            Dim polNumB As Integer = 2  'Basic256
-            Dim modNumB As Integer = 3  'Sign and Encrypt
+            Dim iSecPolicy As Integer = SecurityPolicy.Basic256
+            Dim iSecMode As Integer = SecurityMode.SignAndEncrypt
             Dim authMode As Integer = Frm_AuthenticationMode.FAM_ANONYMOUS
             Dim bInit As Boolean
 
@@ -776,36 +776,36 @@ Public Class frmSelLoops
             ' message mode 1 and skips the mode lookup below.
             Select Case strSecPol.ToUpper()
                 Case "NONE"
-                    polNumB = 0
-                    modNumB = 1
+                    iSecPolicy = 0
+                    iSecMode = 1
                 Case "BASIC256SHA256"
-                    polNumB = 3
+                    iSecPolicy = 3
                 Case "BASIC256"
-                    polNumB = 2
+                    iSecPolicy = 2
                 Case "AES128_SHA256_RSAOAEP"
-                    polNumB = 4
+                    iSecPolicy = 4
                 Case "AES256_SHA256_RSAPSS"
-                    polNumB = 5
+                    iSecPolicy = 5
                 Case Else
-                    polNumB = 2
+                    iSecPolicy = 2
             End Select
 
             ' Basic256Sha256 with Sign gives policy 3 and mode 2. An unknown mode gives 1.
-            If polNumB <> 0 Then
+            If iSecPolicy <> 0 Then
                 Select Case svr.MsgSecurityMode.ToUpper()
                     Case "SIGNANDENCRYPT"
-                        modNumB = 3
+                        iSecMode = 3
                     Case "SIGN"
-                        modNumB = 2
+                        iSecMode = 2
                     Case Else
-                        modNumB = 1
+                        iSecMode = 1
                 End Select
             End If
 
             client = New EvreRen.OPC.Client.UA.ClientUABase()
             'set this to where the certificate store is
             client.CertificateStoreBasePath = "%CommonApplicationData%\DASGIP\CertificateStores\"
-            bInit = client.Init("CoreClient", strUrl, "CoreClient", strUsr, strPsw, False, Nothing, Nothing, modNumB, polNumB, authMode, Nothing, True, False)
+            bInit = client.Init("CoreClient", strUrl, "CoreClient", strUsr, strPsw, False, Nothing, Nothing, iSecMode, iSecPolicy, authMode, Nothing, True, False)
 
             Node.Nodes.Clear()
 
