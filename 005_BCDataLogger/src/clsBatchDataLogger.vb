@@ -26,7 +26,7 @@ Public Class clsBatchDataLogger
     Private moScripts As Dictionary(Of Integer, String)
     Private moAssemblies As Dictionary(Of Integer, System.Reflection.Assembly)
     Private mtReleaseThread As Threading.Thread
-    Public Event ShudownComplete()
+    Public Event ShutdownComplete()
     Private mbHasNewColumns As Boolean = False
 
     Public Sub New(ByVal DBName As String, ByVal CurrStat As DataTable)
@@ -1379,8 +1379,8 @@ Public Class clsBatchDataLogger
                         Dim OSN() As String
                         Dim OSPV(), OSSP(), OSOU() As Single
                         Dim ii As Integer
-                        Dim epar As VBScriptEngine.clsScriptEng
-                        Dim epar_in(7) As Object
+                        Dim oScriptEng As VBScriptEngine.clsScriptEng
+                        Dim oScriptArgs(7) As Object
 
                         Obj1 = EvaluateProgramElement(IPCard.Input1.Value)
                         If Obj1 Is Nothing Then
@@ -1441,18 +1441,18 @@ Public Class clsBatchDataLogger
                             OS2(ii) = GetGlobalVar(ii + 1)                      ' index global array starting at 1 (all other database references start at 1)
                         Next
 
-                        epar_in(0) = iv1
-                        epar_in(1) = OSN
-                        epar_in(2) = OSPV
-                        epar_in(3) = OSSP
-                        epar_in(4) = OSOU
-                        epar_in(5) = OS1
-                        epar_in(6) = OS2
-                        epar_in(7) = msDBName
+                        oScriptArgs(0) = iv1
+                        oScriptArgs(1) = OSN
+                        oScriptArgs(2) = OSPV
+                        oScriptArgs(3) = OSSP
+                        oScriptArgs(4) = OSOU
+                        oScriptArgs(5) = OS1
+                        oScriptArgs(6) = OS2
+                        oScriptArgs(7) = msDBName
 
-                        epar = New VBScriptEngine.clsScriptEng
-                        epar.ErrorLogger = moErrLog
-                        epar.ScriptCode = IPCard.ProgramText
+                        oScriptEng = New VBScriptEngine.clsScriptEng
+                        oScriptEng.ErrorLogger = moErrLog
+                        oScriptEng.ScriptCode = IPCard.ProgramText
 
                         ' Compiled scripts are cached per block RecordID and recompiled only when
                         ' the text changes. If compiling yields Nothing, that Nothing stays
@@ -1460,15 +1460,15 @@ Public Class clsBatchDataLogger
                         ' edited.
                         If moScripts.ContainsKey(InID) = False Then
                             moScripts.Add(InID, IPCard.ProgramText)
-                            moAssemblies.Add(InID, epar.CompileToAssembly)
+                            moAssemblies.Add(InID, oScriptEng.CompileToAssembly)
                         End If
                         If moScripts.Item(InID) <> IPCard.ProgramText Then
                             moScripts.Item(InID) = IPCard.ProgramText
-                            moAssemblies.Item(InID) = epar.CompileToAssembly
+                            moAssemblies.Item(InID) = oScriptEng.CompileToAssembly
                         End If
                         If moAssemblies.ContainsKey(InID) Then
                             If Not moAssemblies.Item(InID) Is Nothing Then
-                                obR = epar.ExecuteAssembly(moAssemblies.Item(InID), epar_in)
+                                obR = oScriptEng.ExecuteAssembly(moAssemblies.Item(InID), oScriptArgs)
                             Else
                                 ' A block with no compiled script gives Nothing.
                                 obR = Nothing
@@ -1477,8 +1477,8 @@ Public Class clsBatchDataLogger
                             obR = Nothing
                         End If
 
-                        epar.Dispose()
-                        epar = Nothing
+                        oScriptEng.Dispose()
+                        oScriptEng = Nothing
 
                         If Not obR Is Nothing Then
                             ' On a script error, element 0 is Nothing, element 1 is "Script Error"

@@ -144,8 +144,8 @@ Friend Class clsOPCClientConn
             Dim EquipmentTable As New DataTable
             Dim ServerLogin As String = ""
             Dim ServerPswd As String = ""
-            Dim UaAuthLevel As SecurityPolicy = SecurityPolicy.Basic256
-            Dim UaSecLevel As SecurityMode = SecurityMode.SignAndEncrypt
+            Dim UaPolicy As SecurityPolicy = SecurityPolicy.Basic256
+            Dim UaSecMode As SecurityMode = SecurityMode.SignAndEncrypt
             Dim OPCUAAuthMode As AuthenticationMode = AuthenticationMode.Anonymous
             Dim listOPCDomains As Object
 
@@ -182,34 +182,34 @@ Friend Class clsOPCClientConn
                     ' Policy names compare ignoring case. An unrecognized name falls back to
                     ' Basic256, the same as the default.
                     If UASecPolicy.ToUpper() = "NONE" Then
-                        UaAuthLevel = SecurityPolicy.None
-                        UaSecLevel = SecurityMode.None
+                        UaPolicy = SecurityPolicy.None
+                        UaSecMode = SecurityMode.None
 
                     ElseIf UASecPolicy.ToUpper() = "BASIC256SHA256" Then
-                        UaAuthLevel = SecurityPolicy.Basic256Sha256
+                        UaPolicy = SecurityPolicy.Basic256Sha256
 
                     ElseIf UASecPolicy.ToUpper() = "BASIC256" Then
-                        UaAuthLevel = SecurityPolicy.Basic256
+                        UaPolicy = SecurityPolicy.Basic256
 
                     ElseIf UASecPolicy.ToUpper() = "AES128_SHA256_RSAOAEP" Then
-                        UaAuthLevel = SecurityPolicy.Aes128_Sha256_RsaOaep
+                        UaPolicy = SecurityPolicy.Aes128_Sha256_RsaOaep
 
                     ElseIf UASecPolicy.ToUpper() = "AES256_SHA256_RSAPSS" Then
-                        UaAuthLevel = SecurityPolicy.Aes256_Sha256_RsaPss
+                        UaPolicy = SecurityPolicy.Aes256_Sha256_RsaPss
 
                     Else
-                        UaAuthLevel = SecurityPolicy.Basic256
+                        UaPolicy = SecurityPolicy.Basic256
                     End If
 
                     ' Message mode is read only when a policy is in use; with policy None it stays
                     ' None. An unrecognized mode also gives None, even when a policy is set.
-                    If UaAuthLevel <> SecurityPolicy.None Then
+                    If UaPolicy <> SecurityPolicy.None Then
                         If UASrvrParam.MsgSecurityMode.ToUpper() = "SIGNANDENCRYPT" Then
-                            UaSecLevel = SecurityMode.SignAndEncrypt
+                            UaSecMode = SecurityMode.SignAndEncrypt
                         ElseIf UASrvrParam.MsgSecurityMode.ToUpper() = "SIGN" Then
-                            UaSecLevel = SecurityMode.Sign
+                            UaSecMode = SecurityMode.Sign
                         Else
-                            UaSecLevel = SecurityMode.None
+                            UaSecMode = SecurityMode.None
                         End If
                     End If
                 Else
@@ -222,7 +222,7 @@ Friend Class clsOPCClientConn
              .CertificateStoreBasePath = "%CommonApplicationData%\DASGIP\CertificateStores\"
              }
 
-            Dim SuccInit As Boolean = moUAClient.Init("CoreClient", opcuaURL, "CoreClient", ServerLogin, ServerPswd, False, Nothing, Nothing, UaSecLevel, UaAuthLevel, OPCUAAuthMode, Nothing, True, False)
+            Dim SuccInit As Boolean = moUAClient.Init("CoreClient", opcuaURL, "CoreClient", ServerLogin, ServerPswd, False, Nothing, Nothing, UaSecMode, UaPolicy, OPCUAAuthMode, Nothing, True, False)
             If Not SuccInit Then
                 If moParent IsNot Nothing AndAlso moParent.ErrLog IsNot Nothing Then
                     moParent.ErrLog.LogEvent(NbsEventLogger.NBSEventLogger.LogType.Unknown, NbsEventLogger.NBSEventLogger.LogTargets.File, "Error in clsOPCConnection.NewUA - Init Client failed.")
