@@ -50,7 +50,7 @@ namespace DbSetup
                             // INSERT names no columns, every value must line up with the table's
                             // column order. Here RecipeID sits after LoopShutdown and before the
                             // tuning tags, not at the end.
-                            if (databaseName == "RecipeDatabase")
+                            if (databaseName == recipeDatabase)
                             {
                                 // Each string value is wrapped in single quotes after
                                 // EscapeSqlValue doubles any quote inside it. For example, O'Neil
@@ -205,7 +205,7 @@ namespace DbSetup
                             Email email = obj as Email;
                             // In the recipe database, RecipeID is the last column of the Email
                             // table, after Col1 and Col2.
-                            if (databaseName == "RecipeDatabase")
+                            if (databaseName == recipeDatabase)
                             {
                                 insertstr = string.Concat(new object[]
                                 {
@@ -271,7 +271,7 @@ namespace DbSetup
                             Equipment equipment = obj as Equipment;
                             // In the recipe database, RecipeID follows the Locked flag as the last
                             // column.
-                            if (databaseName == "RecipeDatabase")
+                            if (databaseName == recipeDatabase)
                             {
                                 insertstr = string.Concat(new object[]
                                 {
@@ -354,7 +354,7 @@ namespace DbSetup
                             Trend trend = obj as Trend;
                             // In the recipe database, RecipeID follows Color as the last column of
                             // Trend.
-                            if (databaseName == "RecipeDatabase")
+                            if (databaseName == recipeDatabase)
                             {
                                 insertstr = string.Concat(new object[]
                                 {
@@ -435,7 +435,7 @@ namespace DbSetup
                             Alarm alarm = obj as Alarm;
                             // In the recipe database, RecipeID follows UserName as the last column
                             // of Alarm.
-                            if (databaseName == "RecipeDatabase")
+                            if (databaseName == recipeDatabase)
                             {
                                 insertstr = string.Concat(new object[]
                                 {
@@ -527,7 +527,7 @@ namespace DbSetup
                             Synoptic synoptic = obj as Synoptic;
                             // In the recipe database, RecipeID follows UserName as the last column
                             // of Synoptic.
-                            if (databaseName == "RecipeDatabase")
+                            if (databaseName == recipeDatabase)
                             {
                                 insertstr = string.Concat(new object[]
                                 {
@@ -626,7 +626,7 @@ namespace DbSetup
                             Program program = obj as Program;
                             // In the recipe database, RecipeID follows ErrorText as the last
                             // column of Program.
-                            if (databaseName == "RecipeDatabase")
+                            if (databaseName == recipeDatabase)
                             {
                                 insertstr = string.Concat(new object[]
                                 {
@@ -749,7 +749,7 @@ namespace DbSetup
                             Security security = obj as Security;
                             // In the recipe database, RecipeID follows AccessLevel as the last
                             // column of Security.
-                            if (databaseName == "RecipeDatabase")
+                            if (databaseName == recipeDatabase)
                             {
                                 insertstr = string.Concat(new string[]
                                 {
@@ -911,7 +911,7 @@ namespace DbSetup
                             BatchView view = obj as BatchView;
                             // In the recipe database, RecipeID follows AlarmID as the last column
                             // of BatchView.
-                            if (databaseName == "RecipeDatabase")
+                            if (databaseName == recipeDatabase)
                             {
                                 insertstr = string.Concat(new string[]
                                 {
@@ -982,17 +982,17 @@ namespace DbSetup
                     // UserDefinedEventLog has no parameters. All three values are quoted text.
                     case "UserDefinedEventLog":
                         {
-                            UserDefinedEventLog log2 = obj as UserDefinedEventLog;
+                            UserDefinedEventLog userEventLog = obj as UserDefinedEventLog;
                             insertstr = string.Concat(new string[]
                             {
                             "INSERT INTO ",
                             table,
                             " VALUES ('",
-                            EscapeSqlValue(log2.TimeStamp),
+                            EscapeSqlValue(userEventLog.TimeStamp),
                             "' , '",
-                            EscapeSqlValue(log2.UserName),
+                            EscapeSqlValue(userEventLog.UserName),
                             "' , '",
-                            EscapeSqlValue(log2.Comments),
+                            EscapeSqlValue(userEventLog.Comments),
                             "')"
                             });
                             command.CommandText = insertstr;
@@ -1003,107 +1003,107 @@ namespace DbSetup
                     // quoted text.
                     case "DataLog":
                         {
-                            DataLog log3 = obj as DataLog;
+                            DataLog dataLog = obj as DataLog;
                             insertstr = string.Concat(new object[]
                             {
                             "INSERT INTO ",
                             table,
                             " VALUES ('",
-                            EscapeSqlValue(log3.LoopID),
+                            EscapeSqlValue(dataLog.LoopID),
                             "' , '",
-                            EscapeSqlValue(log3.Datetime),
+                            EscapeSqlValue(dataLog.Datetime),
                             "' , @SP , @PV , @Output , '",
-                            EscapeSqlValue(log3.Mode),
+                            EscapeSqlValue(dataLog.Mode),
                             "' , '",
-                            EscapeSqlValue(log3.Units),
+                            EscapeSqlValue(dataLog.Units),
                             "' , @Proportional , @Integral , @Derivative , @DeadBand , @ControlMode , @Totalizer , @SPL , @SPH , @Unused1 , @Unused2 , @Unused3 , @Unused4 , @Unused5)"
                             });
                             command.CommandText = insertstr;
                             // The sixteen parameters are added in the same order they appear in
                             // the SQL, which gives them indexes 0 to 15. Each DBNull assignment
                             // below relies on that position.
-                            command.Parameters.Add(new SqlParameter("@SP", log3.SP));
-                            if (log3.SP == null)
+                            command.Parameters.Add(new SqlParameter("@SP", dataLog.SP));
+                            if (dataLog.SP == null)
                             {
                                 command.Parameters[0].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@PV", log3.PV));
-                            if (log3.PV == null)
+                            command.Parameters.Add(new SqlParameter("@PV", dataLog.PV));
+                            if (dataLog.PV == null)
                             {
                                 command.Parameters[1].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Output", log3.Output));
-                            if (log3.Output == null)
+                            command.Parameters.Add(new SqlParameter("@Output", dataLog.Output));
+                            if (dataLog.Output == null)
                             {
                                 command.Parameters[2].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Proportional", log3.Proportional));
-                            if (log3.Proportional == null)
+                            command.Parameters.Add(new SqlParameter("@Proportional", dataLog.Proportional));
+                            if (dataLog.Proportional == null)
                             {
                                 command.Parameters[3].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Integral", log3.Integral));
-                            if (log3.Integral == null)
+                            command.Parameters.Add(new SqlParameter("@Integral", dataLog.Integral));
+                            if (dataLog.Integral == null)
                             {
                                 command.Parameters[4].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Derivative", log3.Derivative));
-                            if (log3.Derivative == null)
+                            command.Parameters.Add(new SqlParameter("@Derivative", dataLog.Derivative));
+                            if (dataLog.Derivative == null)
                             {
                                 command.Parameters[5].Value = Convert.DBNull;
                             }
                             // The parameter is named @DeadBand to match the SQL text, while the
                             // value comes from the Deadband member. Only the parameter name has to
                             // match the SQL.
-                            command.Parameters.Add(new SqlParameter("@DeadBand", log3.Deadband));
-                            if (log3.Deadband == null)
+                            command.Parameters.Add(new SqlParameter("@DeadBand", dataLog.Deadband));
+                            if (dataLog.Deadband == null)
                             {
                                 command.Parameters[6].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@ControlMode", log3.ControlMode));
-                            if (log3.ControlMode == null)
+                            command.Parameters.Add(new SqlParameter("@ControlMode", dataLog.ControlMode));
+                            if (dataLog.ControlMode == null)
                             {
                                 command.Parameters[7].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Totalizer", log3.Totalizer));
-                            if (log3.Totalizer == null)
+                            command.Parameters.Add(new SqlParameter("@Totalizer", dataLog.Totalizer));
+                            if (dataLog.Totalizer == null)
                             {
                                 command.Parameters[8].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@SPL", log3.SPL));
-                            if (log3.SPL == null)
+                            command.Parameters.Add(new SqlParameter("@SPL", dataLog.SPL));
+                            if (dataLog.SPL == null)
                             {
                                 command.Parameters[9].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@SPH", log3.SPH));
-                            if (log3.SPH == null)
+                            command.Parameters.Add(new SqlParameter("@SPH", dataLog.SPH));
+                            if (dataLog.SPH == null)
                             {
                                 command.Parameters[10].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Unused1", log3.Unused1));
-                            if (log3.Unused1 == null)
+                            command.Parameters.Add(new SqlParameter("@Unused1", dataLog.Unused1));
+                            if (dataLog.Unused1 == null)
                             {
                                 command.Parameters[11].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Unused2", log3.Unused2));
-                            if (log3.Unused2 == null)
+                            command.Parameters.Add(new SqlParameter("@Unused2", dataLog.Unused2));
+                            if (dataLog.Unused2 == null)
                             {
                                 command.Parameters[12].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Unused3", log3.Unused3));
-                            if (log3.Unused3 == null)
+                            command.Parameters.Add(new SqlParameter("@Unused3", dataLog.Unused3));
+                            if (dataLog.Unused3 == null)
                             {
                                 command.Parameters[13].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Unused4", log3.Unused4));
-                            if (log3.Unused4 == null)
+                            command.Parameters.Add(new SqlParameter("@Unused4", dataLog.Unused4));
+                            if (dataLog.Unused4 == null)
                             {
                                 command.Parameters[14].Value = Convert.DBNull;
                             }
-                            command.Parameters.Add(new SqlParameter("@Unused5", log3.Unused5));
+                            command.Parameters.Add(new SqlParameter("@Unused5", dataLog.Unused5));
                             // A non-null Unused5 ends the case. A null one falls through to index
                             // 15, the last parameter added.
-                            if (log3.Unused5 != null)
+                            if (dataLog.Unused5 != null)
                             {
                                 break;
                             }

@@ -24,15 +24,15 @@ namespace DbSetup
             // name is likewise put straight into every INSERT, so only the fixed names in the
             // switch ever reach the SQL.
             string connectionString = dataSource + @";database=" + databaseName + @"; " + cs;
-            SqlConnection myConnnection = new SqlConnection(connectionString);
+            SqlConnection myConnection = new SqlConnection(connectionString);
             try
             {
                 SqlCommand toAdd = new SqlCommand();
-                toAdd.Connection = myConnnection;
+                toAdd.Connection = myConnection;
                 // The timeout is in seconds, so 1000 lets one INSERT run for about 16 minutes
                 // before it fails.
                 toAdd.CommandTimeout = 1000;
-                myConnnection.Open();
+                myConnection.Open();
                 // Each case inserts one row per element of arrayList and runs one command per row.
                 // The row counts are added up in NumberofRowsEffected, so three rows that each
                 // affect one row give 3. An empty list runs no command and still reports Success
@@ -50,7 +50,7 @@ namespace DbSetup
                             // The recipe database has an extra RecipeID column, which the other
                             // databases lack. The two INSERTs must keep the same column order,
                             // apart from that one column placed where this table defines it.
-                            if (databaseName == (recipeDatabase))
+                            if (databaseName == recipeDatabase)
                             {
                                 // INSERT without a column list relies on the column order of the
                                 // table. The order of the values here must match the table
@@ -135,7 +135,7 @@ namespace DbSetup
                         {
                             // RecipeID comes last only in the recipe database's Email table.
                             // Everything else has the same order.
-                            if (databaseName == (recipeDatabase))
+                            if (databaseName == recipeDatabase)
                             {
                                 insertString = @"INSERT INTO " + table + @" Values ( " + TextParameter(textValues, connection.EmailTo) +
                                                @"," + TextParameter(textValues, connection.SMTPServer) + @"," + TextParameter(textValues, connection.UserName) + @"," +
@@ -171,7 +171,7 @@ namespace DbSetup
                         value = 0;
                         foreach (Equipment connection in arrayList)
                         {
-                            if (databaseName == (recipeDatabase))
+                            if (databaseName == recipeDatabase)
                             {
                                 insertString = @"INSERT INTO " + table + @" VALUES ( " +
                                                TextParameter(textValues, connection.EquipmentName) + @" , " + TextParameter(textValues, connection.UserName) +
@@ -215,7 +215,7 @@ namespace DbSetup
                         value = 0;
                         foreach (Trend connection in arrayList)
                         {
-                            if (databaseName == (recipeDatabase))
+                            if (databaseName == recipeDatabase)
                             {
                                 insertString = @"INSERT INTO " + table + @" VALUES ( " +
                                                TextParameter(textValues, connection.TrendID) + @" , " + TextParameter(textValues, connection.TrendPOS) + @" , " +
@@ -261,7 +261,7 @@ namespace DbSetup
                         value = 0;
                         foreach (Alarm connection in arrayList)
                         {
-                            if (databaseName == (recipeDatabase))
+                            if (databaseName == recipeDatabase)
                             {
                                 insertString = @"INSERT INTO " + table + @" VALUES ( " + TextParameter(textValues, connection.LoopID) +
                                                @" , " + TextParameter(textValues, connection.Type) + @" , @LoLoLim" + value + @" , @LoLim" + value +
@@ -317,7 +317,7 @@ namespace DbSetup
                         value = 0;
                         foreach (Synoptic connection in arrayList)
                         {
-                            if (databaseName == (recipeDatabase))
+                            if (databaseName == recipeDatabase)
                             {
                                 insertString = @"INSERT INTO " + table + @" VALUES ( " + TextParameter(textValues, connection.SynopticID) +
                                                @" , " + TextParameter(textValues, connection.SynopticViewName) + @" , " +
@@ -371,7 +371,7 @@ namespace DbSetup
                         // through the text parameters.
                         foreach (Security connection in arrayList)
                         {
-                            if (databaseName == (recipeDatabase))
+                            if (databaseName == recipeDatabase)
                             {
                                 insertString = @"INSERT INTO " + table + @" VALUES ( " +
                                                TextParameter(textValues, connection.UserName) + @" , " + TextParameter(textValues, connection.AccessLevel) + @" , " + TextParameter(textValues, connection.RecipeID) +
@@ -394,7 +394,7 @@ namespace DbSetup
                         value = 0;
                         foreach (Program connection in arrayList)
                         {
-                            if (databaseName == (recipeDatabase))
+                            if (databaseName == recipeDatabase)
                             {
                                 insertString = @"INSERT INTO " + table + @" VALUES ( " +
                                                TextParameter(textValues, connection.ProgramID) +
@@ -564,7 +564,7 @@ namespace DbSetup
 
                         foreach (BatchView connection in arrayList)
                         {
-                            if (databaseName == (recipeDatabase))
+                            if (databaseName == recipeDatabase)
                             {
                                 insertString = @"INSERT INTO " + table + @" VALUES (" +
                                                TextParameter(textValues, connection.ProgramID) + @" , " +
@@ -988,7 +988,7 @@ namespace DbSetup
                 }
                 // Closing here, and again in the finally block, is harmless, because the state
                 // check there stops a second close.
-                myConnnection.Close();
+                myConnection.Close();
                 sqlInformation.SqlError = SqlInformation.SqlExceptionType.Success;
                 return sqlInformation;
             }
@@ -1002,7 +1002,7 @@ namespace DbSetup
                 // NumberofRowsEffected counts only the rows that succeeded.
                 sqlInformation.SqlError = getExceptiondetails(sqlEx.Number);
                 sqlInformation.ExceptionMessage = sqlEx.Message;
-                if (myConnnection.State == ConnectionState.Open) myConnnection.Close();
+                if (myConnection.State == ConnectionState.Open) myConnection.Close();
                 return sqlInformation;
             }
             catch (Exception ex)
@@ -1012,17 +1012,17 @@ namespace DbSetup
                 eventLogger.LogEvent(NBSEventLogger.LogType.Error, NBSEventLogger.LogTargets.File, " " + sTrace.GetFrame(1).GetMethod() + " Databasesetup.AddDb  Database Name is " + databaseName + ", Table name is " + table + " -  " + ex.ToString());
                 sqlInformation.SqlError = SqlInformation.SqlExceptionType.Others;
                 sqlInformation.ExceptionMessage = ex.Message;
-                if (myConnnection.State == ConnectionState.Open)
-                    myConnnection.Close();
+                if (myConnection.State == ConnectionState.Open)
+                    myConnection.Close();
                 return sqlInformation;
             }
             finally
             {
                 // This runs on every path, including the early default return and both catch
                 // blocks. So the connection is never left open when the method returns.
-                if (myConnnection.State == ConnectionState.Open)
+                if (myConnection.State == ConnectionState.Open)
                 {
-                    myConnnection.Close();
+                    myConnection.Close();
                 }
             }
         }

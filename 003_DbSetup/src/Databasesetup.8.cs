@@ -688,7 +688,7 @@ namespace DbSetup
 			SqlInformation sqlInformation= new SqlInformation();
 			try
 			{
-#region Columnsd
+#region Columns
 				// The same duplicate-column rule applies: pass in a table that has no columns yet.
 				CurrentAlarmRow dtrow = new CurrentAlarmRow();
 				dt.Columns.Add("AlarmID",System.Type.GetType("System.Decimal"));

@@ -22,7 +22,7 @@ namespace DbSetup
         /// <summary>
         /// The field name differs from Comments, but the property is the only access point.
         /// </summary>
-        private string commnets;
+        private string comments;
 
         public decimal EventID
         {
@@ -88,11 +88,11 @@ namespace DbSetup
         {
             get
             {
-                return commnets;
+                return comments;
             }
             set
             {
-                commnets = value;
+                comments = value;
             }
         }
     }
