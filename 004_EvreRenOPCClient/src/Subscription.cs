@@ -220,8 +220,7 @@ namespace EvreRen.OPC.Client
         {
             if (variables.Values.Contains(variable))
             {
-                var kvp = variables.FirstOrDefault(x => x.Value == variable);
-                var key = kvp.Key;
+                var key = variables.FirstOrDefault(x => x.Value == variable).Key;
 
                 if (!variables.TryRemove(key, out IVariable _))
                 {

@@ -111,8 +111,7 @@ namespace EvreRen.OPC.Client.UA
             {
                 foreach (PropertyData propertyData in list)
                 {
-                    PropertyID id = propertyData.ID;
-                    switch (id)
+                    switch (propertyData.ID)
                     {
                         case PropertyID.Value:
                             //we want to set the raw value, no conversion

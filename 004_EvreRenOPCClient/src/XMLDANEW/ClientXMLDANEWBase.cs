@@ -1264,15 +1264,15 @@ namespace EvreRen.OPC.Client.XMLDANEW
                                 temp = itemValue.Value.ToString();
                             }
 
-                            var itemValue5 = itemValue.Timestamp.ToString(CultureInfo.InvariantCulture);
+                            var itemValueTimestamp = itemValue.Timestamp.ToString(CultureInfo.InvariantCulture);
                             if (itemValue.ValueTypeQualifier != null)
                             {
-                                var name8 = itemValue.ValueTypeQualifier.Name;
+                                var itemValueType = itemValue.ValueTypeQualifier.Name;
                             }
                         }
                         else
                         {
-                            var name2 = itemValue.ResultID.Name;
+                            var itemValueResultId = itemValue.ResultID.Name;
                         }
                     }
                 }
