@@ -26,7 +26,7 @@ Public Class FrmReport
     Private dataLog As DataLogFrm
     Private gbls As GlobalVar
     'Loads the Report form to open the recipe database and search all the batch name
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub FrmReport_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             errorLogger = New QUAVOVEXEventLogger("C:\BioCommand\errorLogReports.txt", "Error", True)
             db = New DatabaseSetup(errorLogger)
@@ -38,7 +38,7 @@ Public Class FrmReport
             ' This is created here so that the first ReportPreparation has an instance to dispose.
             MainReport = New CrystalReportMain
         Catch ex As Exception
-            errorLogger.LogEvent(QUAVOVEXEventLogger.LogType.Exception, QUAVOVEXEventLogger.LogTargets.EventLogFile, "FrmReport.Form1_Load -  " + ex.ToString())
+            errorLogger.LogEvent(QUAVOVEXEventLogger.LogType.Exception, QUAVOVEXEventLogger.LogTargets.EventLogFile, "FrmReport.FrmReport_Load -  " + ex.ToString())
         End Try
     End Sub
 

@@ -4,7 +4,7 @@ Imports System.Windows
 Imports System.Drawing.Imaging
 Imports System.Math
 Imports System.Data.SqlClient
-Imports GlobalsVariables
+Imports GlobalVariables
 Imports Databasesetupv1
 Imports QUAVOVEXModbusDB
 

@@ -6,7 +6,7 @@ Imports System.Drawing.Imaging
 Imports QuavovexEventLogger
 Imports QuavovexEventLogger.QUAVOVEXEventLogger
 Imports System.Runtime.InteropServices
-Imports GlobalsVariables
+Imports GlobalVariables
 Imports System.ComponentModel
 
 Partial Public Class frmTrend

@@ -13,7 +13,7 @@ Imports System.Math
 
 Imports QuavovexEventLogger
 Imports System.Data
-Imports GlobalsVariables
+Imports GlobalVariables
 Imports Databasesetupv1
 
 Partial Public Class frmTrend
