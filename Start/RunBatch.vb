@@ -1,6 +1,6 @@
 ''' <summary>
-''' The `run BATCH` command: logs a running batch with 005's clsBatchDataLogger and shows its live
-''' trend (008's frmTrend on the same current-status table). While the window is open, each line
+''' The `run BATCH` command: logs a running batch with BCDataLogger's clsBatchDataLogger and shows its live
+''' trend (TrendView's frmTrend on the same current-status table). While the window is open, each line
 ''' typed on standard input is handed to the logger's calls (see Commands); closing the window
 ''' disposes the logger.
 ''' </summary>

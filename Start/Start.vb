@@ -78,7 +78,7 @@ Public Module Start
         Return 2
     End Function
 
-    ''' <summary>The database type 003 expects for a name: the recipe database, or a batch database.</summary>
+    ''' <summary>The database type DbSetup expects for a name: the recipe database, or a batch database.</summary>
     Private Function DbType(ByVal name As String) As String
         Return If(String.Compare(name, "RecipeDatabase", True) = 0, "Recipe", "Batch")
     End Function

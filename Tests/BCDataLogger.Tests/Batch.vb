@@ -19,7 +19,7 @@ Friend Class Batch
     Private ReadOnly mbPlaced As Boolean
 
     Public Sub New(Optional ByVal program() As DbSetup.Program = Nothing)
-        ' 005 reads NBSServerList.txt beside the program, here the test runner: it is put there for the run.
+        ' BCDataLogger reads NBSServerList.txt beside the program, here the test runner: it is put there for the run.
         mbPlaced = Not File.Exists(msList)
         If mbPlaced Then File.Copy(Path.Combine(Path.GetDirectoryName(GetType(Batch).Assembly.Location), "NBSServerList.txt"), msList)
         Dim list As New SelLoops.UASvrList("C:\BioCommand\OPCUASvrList.xml")

@@ -1,5 +1,5 @@
 // Stand-in for the Crystal Reports engine and viewer (CrystalDecisions.CrystalReports.Engine and
-// CrystalDecisions.Windows.Forms), which no package registry serves: only the members 002_BioCommandReports calls.
+// CrystalDecisions.Windows.Forms), which no package registry serves: only the members BioCommandReports calls.
 // A report is a named set of text objects, formula fields, data tables and subreports, laid out by the report's
 // own class (AddTextObject, AddFormulaField, AddTable, AddSubreport stand for the designed .rpt layout).
 // The viewer lays no pages out: it shows plainly, as text in the window, each report and subreport with its text

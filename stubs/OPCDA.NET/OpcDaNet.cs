@@ -1,5 +1,5 @@
-// Stand-in for the commercial OPC DA wrapper (namespaces OPCDA.NET, OPCDA and OPC) that 005_BCDataLogger and
-// 006_SelLoops call: only the members they use, written from those callers. There is no COM and no network here:
+// Stand-in for the commercial OPC DA wrapper (namespaces OPCDA.NET, OPCDA and OPC) that BCDataLogger and
+// SelLoops call: only the members they use, written from those callers. There is no COM and no network here:
 // one simulated OPC DA server, ProgID "NBS.R320TCP.1", runs in-process on this machine and serves the simulated
 // plant (stubs/Plant). Items are the plant's ids ("BF_1.Temp.PV"); reads give the plant's values with their quality
 // and timestamp, writes go to the plant. Another ProgID, or a computer other than this one, fails as a server that

@@ -1,5 +1,5 @@
 // Stand-in for the OPC Foundation UA client stack: the session, subscription, monitored item and
-// browser classes 004 calls. A session talks to the in-process simulated server (SimulatedServer.cs).
+// browser classes EvreRen.OPC.Client calls. A session talks to the in-process simulated server (SimulatedServer.cs).
 using System;
 using System.Collections.Generic;
 using System.Linq;

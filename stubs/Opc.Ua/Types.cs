@@ -1,5 +1,5 @@
 // Stand-in for the OPC Foundation UA client stack (not served by any package registry): the types
-// and members that 004's ClientUABase and VariableUA call, as plain data types and settings. The
+// and members that EvreRen.OPC.Client's ClientUABase and VariableUA call, as plain data types and settings. The
 // services answer from the in-process simulated UA server in SimulatedServer.cs.
 using System;
 using System.Collections;

@@ -1,6 +1,6 @@
 // Stand-in for the bioreactor controllers behind the OPC servers (devices, not to be had here): a plain
 // simulated plant shared by the OPC server stand-ins (stubs/Opc.Ua, stubs/TitaniumAS, stubs/OPCDA.NET,
-// stubs/XmlDaServer). The plant is described by TCPModbusOPC.xml, read with 010's own clsCfgRdr into
+// stubs/XmlDaServer). The plant is described by TCPModbusOPC.xml, read with TCPModbus's own clsCfgRdr into
 // controllers, loops and clsNBSOPCItems; items take writes and report them back with good quality and a
 // timestamp, and each loop's PV follows its SP.
 using System;
@@ -17,7 +17,7 @@ namespace SimulatedPlant
         private static List<clsTCPController> controllers;
         private static DateTime lastStep;
 
-        /// <summary>Controllers of the plant, as 010's reader gives them.</summary>
+        /// <summary>Controllers of the plant, as TCPModbus's reader gives them.</summary>
         public static IList<clsTCPController> Controllers { get { Load(); return controllers; } }
 
         /// <summary>Every item id, DA style: "Unit.Loop.PV", "Unit.Lock".</summary>

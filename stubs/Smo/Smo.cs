@@ -1,5 +1,5 @@
 // Stand-in for SQL Server Management Objects (Microsoft.SqlServer.Management.Smo and .Common): only the members
-// 003_DbSetup calls. The served SMO package takes a Microsoft.Data.SqlClient connection, while 003 hands over a
+// DbSetup calls. The served SMO package takes a Microsoft.Data.SqlClient connection, while DbSetup hands over a
 // System.Data.SqlClient.SqlConnection, so this small replacement runs its scripts instead: the script is split on
 // GO lines and each batch is executed in turn on the caller's connection.
 using System;

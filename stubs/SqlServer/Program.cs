@@ -1,4 +1,4 @@
-// Stand-in for Microsoft SQL Server Express (the SQLEXPRESS instance the program's data layer, 003_DbSetup,
+// Stand-in for Microsoft SQL Server Express (the SQLEXPRESS instance the program's data layer, DbSetup,
 // connects to as Data Source=.\SQLExpress), which is not to be had on Debian. It listens on 127.0.0.1 only:
 // UDP 1434 answers the SQL Server Browser's instance lookup with the TCP port, and that port speaks TDS 7.4 to
 // System.Data.SqlClient (no encryption; the login is accepted as given, its password is not looked at).
@@ -28,7 +28,7 @@ namespace SqlServerStandIn
         {
             int port = 0, parent = 0;
             string instance = "SQLEXPRESS";
-            // The instance's own folders as the client's Mono sees 003's paths to them.
+            // The instance's own folders as the client's Mono sees DbSetup's paths to them.
             string root = "c:/Program Files/Microsoft SQL Server/";
             string data = root + "MSSQL14.SQLEXPRESS/MSSQL/DATA";
             for (int i = 0; i < args.Length; i++)

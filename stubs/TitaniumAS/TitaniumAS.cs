@@ -1,5 +1,5 @@
 // Stand-in for the TitaniumAS OPC DA client (a COM client, not to be had here) and the OPC DA server
-// it talks to: the members 004's ClientDABase calls, over the simulated plant (stubs/Plant) served
+// it talks to: the members EvreRen.OPC.Client's ClientDABase calls, over the simulated plant (stubs/Plant) served
 // in-process. A server url is opcda://localhost/<ProgID> (or 127.0.0.1); item ids are the plant's,
 // "BF_1.Temp.PV". Groups sample their active items each update period and report changed values.
 using System;

@@ -1,9 +1,9 @@
 // Stand-in for an OPC XML-DA server (the controllers behind one are not to be had here): OPC XML-DA 1.0 over
-// SOAP 1.1/HTTP on 127.0.0.1, for 004's two XML-DA clients (ClientXMLDABase's ASMX proxy and ClientXMLDANEWBase's
+// SOAP 1.1/HTTP on 127.0.0.1, for EvreRen.OPC.Client's two XML-DA clients (ClientXMLDABase's ASMX proxy and ClientXMLDANEWBase's
 // WCF contract). It serves the simulated plant (stubs/Plant) in its own process: item ids are the plant's
 // ("BF_1.Temp.PV"), units and loops are branches. It answers GetStatus, Browse, GetProperties, Read, Write,
 // Subscribe, SubscriptionPolledRefresh and SubscriptionCancel; message bodies are read and written with
-// XmlSerializer over 004's ServiceReference1 types, which have the XML shapes both clients send and read.
+// XmlSerializer over EvreRen.OPC.Client's ServiceReference1 types, which have the XML shapes both clients send and read.
 //
 //   mono XmlDaServer.exe [--port 8090] [--parent PID]
 //

@@ -32,12 +32,12 @@ namespace EvreRen.OPC.Client
         JWT,
 
         /// <summary>
-        ///     UserName under the name 005 uses.
+        ///     UserName under the name BCDataLogger uses.
         /// </summary>
         UsernameAndPassword = UserName,
 
         /// <summary>
-        ///     UserName under the name 006 uses.
+        ///     UserName under the name SelLoops uses.
         /// </summary>
         UserNamePassword = UserName
     }
