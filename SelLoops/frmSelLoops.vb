@@ -772,33 +772,33 @@ Public Class frmSelLoops
             strPsw = svr.UAPswd
             strSecPol = svr.SecurityPolicy
 
-            ' Unknown policy names fall back to 2, which is also the default. "NONE" forces
-            ' message mode 1 and skips the mode lookup below.
+            ' Unknown policy names fall back to Basic256, which is also the default. "NONE" forces
+            ' message mode None and skips the mode lookup below.
             Select Case strSecPol.ToUpper()
                 Case "NONE"
-                    iSecPolicy = 0
-                    iSecMode = 1
+                    iSecPolicy = SecurityPolicy.None
+                    iSecMode = SecurityMode.None
                 Case "BASIC256SHA256"
-                    iSecPolicy = 3
+                    iSecPolicy = SecurityPolicy.Basic256SHA256
                 Case "BASIC256"
-                    iSecPolicy = 2
+                    iSecPolicy = SecurityPolicy.Basic256
                 Case "AES128_SHA256_RSAOAEP"
-                    iSecPolicy = 4
+                    iSecPolicy = SecurityPolicy.Aes128_Sha256_RsaOaep
                 Case "AES256_SHA256_RSAPSS"
-                    iSecPolicy = 5
+                    iSecPolicy = SecurityPolicy.Aes256_Sha256_RsaPss
                 Case Else
-                    iSecPolicy = 2
+                    iSecPolicy = SecurityPolicy.Basic256
             End Select
 
-            ' Basic256Sha256 with Sign gives policy 3 and mode 2. An unknown mode gives 1.
-            If iSecPolicy <> 0 Then
+            ' Basic256Sha256 with Sign gives policy Basic256SHA256 and mode Sign. An unknown mode gives None.
+            If iSecPolicy <> SecurityPolicy.None Then
                 Select Case svr.MsgSecurityMode.ToUpper()
                     Case "SIGNANDENCRYPT"
-                        iSecMode = 3
+                        iSecMode = SecurityMode.SignAndEncrypt
                     Case "SIGN"
-                        iSecMode = 2
+                        iSecMode = SecurityMode.Sign
                     Case Else
-                        iSecMode = 1
+                        iSecMode = SecurityMode.None
                 End Select
             End If
 
