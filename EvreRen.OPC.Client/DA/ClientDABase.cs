@@ -232,11 +232,10 @@ namespace EvreRen.OPC.Client.DA
         return BrowseCache(relativeUrl, browseFilter.all, ref list, deep, suppressError);
       }
 
-      if (Lookup.ContainsKey(relativeUrl ?? string.Empty))
+      // An unknown path returns false, like the branch and item browses. Null or an empty
+      // string browses the root.
+      if (Lookup.TryGetValue(relativeUrl ?? string.Empty, out var itemId))
       {
-        // An unknown path returns false, like the branch and item browses. Null or an empty
-        // string browses the root.
-        var itemId = Lookup[relativeUrl ?? string.Empty];
         return Browse(itemId, browseFilter.all, ref list, deep, suppressError);
       }
 
@@ -259,9 +258,8 @@ namespace EvreRen.OPC.Client.DA
       }
 
       // A null path is treated as the empty string, which is the root.
-      if (Lookup.ContainsKey(relativeUrl ?? string.Empty))
+      if (Lookup.TryGetValue(relativeUrl ?? string.Empty, out var itemId))
       {
-        var itemId = Lookup[relativeUrl ?? string.Empty];
         return Browse(itemId, browseFilter.branch, ref list, deep, suppressError);
       }
 
@@ -283,9 +281,8 @@ namespace EvreRen.OPC.Client.DA
         return BrowseCache(relativeUrl, browseFilter.item, ref list, deep, suppressError);
       }
 
-      if (Lookup.ContainsKey(relativeUrl ?? string.Empty))
+      if (Lookup.TryGetValue(relativeUrl ?? string.Empty, out var itemId))
       {
-        var itemId = Lookup[relativeUrl ?? string.Empty];
         return Browse(itemId, browseFilter.item, ref list, deep, suppressError);
       }
 
