@@ -625,6 +625,7 @@ Public Class clsBatchDataLogger
         End Try
     End Function
     Private Sub BuildCurrentStatusTable()
+        Dim bHeld As Boolean = False
         Try
             Dim dr As DataRow = Nothing
             Dim newdr As DataRow
@@ -638,6 +639,7 @@ Public Class clsBatchDataLogger
             ' The table is cleared and refilled under the mutex, so callbacks and the program
             ' thread never see it half built.
             moCSMutex.WaitOne()
+            bHeld = True
             moCurrStat.Clear()
             For Each dr In DRLoops
                 newdr = moCurrStat.NewRow
@@ -652,9 +654,10 @@ Public Class clsBatchDataLogger
                 moCurrStat.Rows.Add(newdr)
             Next
             moCSMutex.ReleaseMutex()
+            bHeld = False
 
         Catch ex As Exception
-            moCSMutex.ReleaseMutex()
+            If bHeld Then moCSMutex.ReleaseMutex()
             MsgBox(ex.ToString)
 
             If Not moErrLog Is Nothing Then
@@ -1105,8 +1108,14 @@ Public Class clsBatchDataLogger
 
         ' Input1 is the block whose chain is evaluated. Nothing here clears Value and records the
         ' error text left by the evaluation.
-        temp = EvaluateProgramElement(ProgObj.Input1.Value)
-        If temp Is Nothing Then ProgObj.Value = Nothing Else ProgObj.Value = CType(temp, Single)
+        Try
+            temp = EvaluateProgramElement(ProgObj.Input1.Value)
+            If temp Is Nothing Then ProgObj.Value = Nothing Else ProgObj.Value = CType(temp, Single)
+        Catch ex As Exception
+            If Not moErrLog Is Nothing Then
+                moErrLog.LogEvent(NbsEventLogger.NBSEventLogger.LogType.Critical, NbsEventLogger.NBSEventLogger.LogTargets.LogAndSend, "Error in BatchDataLogger.EvalProgElement - " & ex.ToString)
+            End If
+        End Try
         ProgObj.ErrorText = msEvalErrMsg
     End Sub
     Private Function EvaluateProgramElement(ByVal InID As Integer) As Object
@@ -1991,7 +2000,7 @@ Public Class clsBatchDataLogger
 
             ' refresh opc items 
             Try
-                For Each kvp As KeyValuePair(Of String, clsOPCClientConn) In moServers
+                For Each kvp As KeyValuePair(Of String, clsOPCClientConn) In New List(Of KeyValuePair(Of String, clsOPCClientConn))(moServers)
                     Dim ctlrName As String = kvp.Key
                     cnx = kvp.Value
                     If cnx.Connected Then
@@ -2000,10 +2009,15 @@ Public Class clsBatchDataLogger
                     Else
                         ' A disconnected server is disposed, and a new connection is tried with
                         ' its dictionary key. A successful reconnect runs a full Rebuild of
-                        ' tables, connections and threads.
+                        ' tables, connections and threads on its own thread, and this thread ends.
                         cnx.Dispose()
-                        cnx = New clsOPCClientConn(ctlrName, msDBName, Me, cnx.ServerName, moDB)
-                        If cnx.Connected Then Rebuild()
+                        cnx = NewServerConn(ctlrName, cnx.ServerName)
+                        moServers(ctlrName) = cnx
+                        If cnx.Connected Then
+                            Dim tRebuild As New Threading.Thread(AddressOf Rebuild)
+                            tRebuild.Start()
+                            Exit Sub
+                        End If
                     End If
                 Next
             Catch ex As Exception
@@ -2041,13 +2055,22 @@ Public Class clsBatchDataLogger
         ' takes at least 5 s.
         Do While trys < 18 And Not pass
             pass = True
-            For Each r As DataRow In moCurrStat.Rows
-                Dim cModeStr As String = r.Item("Mode")
-                Dim LoopID As Integer = r.Item("LoopID")
-                If Left(cModeStr, 4) = "Shut" Then
-                    pass = False
-                    ChangeShutdown(LoopID, False)
-                End If
+            Dim ToRelease As New List(Of Integer)
+            moCSMutex.WaitOne()
+            Try
+                For Each r As DataRow In moCurrStat.Rows
+                    Dim cModeStr As String = r.Item("Mode")
+                    Dim LoopID As Integer = r.Item("LoopID")
+                    If Left(cModeStr, 4) = "Shut" Then
+                        pass = False
+                        ToRelease.Add(LoopID)
+                    End If
+                Next
+            Finally
+                moCSMutex.ReleaseMutex()
+            End Try
+            For Each LoopID As Integer In ToRelease
+                ChangeShutdown(LoopID, False)
             Next
             If pass = False Then
                 dlg.Show()
@@ -2101,6 +2124,14 @@ Public Class clsBatchDataLogger
         ' The Float style allows a sign, a decimal point, an exponent and surrounding spaces, but
         ' no thousands separator. For example, "1.5e3" passes and "1,000" fails.
         Return Single.TryParse(InpStr, Globalization.NumberStyles.Float, ci, sng)
+    End Function
+
+    Private Function NewServerConn(ByVal OpcServer As String, ByVal EqName As String) As clsOPCClientConn
+        ' The connection kind follows the OPCServer string, as in SetupOPCConnections.
+        If Left(OpcServer, 7) = "opc.tcp" Then Return New clsOPCClientConn(OpcServer, msDBName, Me, EqName, moDB)
+        Dim colpos As Integer = InStr(OpcServer, "\")
+        If colpos > 1 Then Return New clsOPCClientConn(Left(OpcServer, colpos - 1), Right(OpcServer, Len(OpcServer) - colpos), msDBName, Me)
+        Return New clsOPCClientConn("LOCAL", OpcServer, msDBName, Me)
     End Function
 
 #Region " IDisposable Support "
