@@ -181,8 +181,8 @@ Friend Class clsControllerGroup
             Try
                 Dim alvals(5) As Object
                 ' Values come back in msEquipItems order. If one conversion fails, the fields
-                ' assigned before it keep their new values and the rest keep their old ones, with
-                ' no log entry.
+                ' assigned before it keep their new values and the rest keep their old ones, and
+                ' the error is logged.
                 moClient.ReadValues(msEquipItems, alvals)
                 mbLocked = CBool(alvals(0))
                 msCtrlVer = CStr(alvals(1))
@@ -191,6 +191,9 @@ Friend Class clsControllerGroup
                 mfSize = CSng(alvals(4))
                 msType = CStr(alvals(5))
             Catch ex As Exception
+                If moParent IsNot Nothing AndAlso moParent.ErrLog IsNot Nothing Then
+                  moParent.ErrLog.LogEvent(NbsEventLogger.NBSEventLogger.LogType.ErrorLog, NbsEventLogger.NBSEventLogger.LogTargets.All, "Error in clsControllerGroup.RefreshItems - " & ex.ToString)
+                End If
             End Try
         End If
 
