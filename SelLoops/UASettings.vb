@@ -4,9 +4,11 @@ Public Class UASettings
     Private SecurityMode() As String = {"None", "Sign", "SignAndEncrypt"}
 
     Private uaParam As UASettingsParameters
+    Private origLanvezaEquip As Boolean
     Public Sub New(ByRef uaSetParam As UASettingsParameters)
         InitializeComponent()
         uaParam = uaSetParam
+        origLanvezaEquip = uaParam.LanvezaEquip
         ' Delete stays hidden unless the caller calls AllowDelete before showing the dialog.
         btnDelete.Visible = False
     End Sub
@@ -26,7 +28,7 @@ Public Class UASettings
         TxtEqpName.Text = uaParam.EqpName
         If uaParam.LanvezaEquip Then
             tabEqType.SelectedTab = TabPage1
-            TxtIPaddress.Text = uaParam.IPadd
+            TxtIPaddress.Text = Strings.Replace(Strings.Replace(uaParam.IPadd, "opc.tcp://", ""), ":4840/", "")
             TxtEndPointUrl.Text = ""
             TxtEqpName.Enabled = False
             If TxtEqpName.Text = "" Then
@@ -106,6 +108,13 @@ Public Class UASettings
 
     Private Sub BtnCancel_Click(sender As Object, e As EventArgs) Handles BtnCancel.Click
         Me.DialogResult = DialogResult.Cancel
+    End Sub
+
+    ''' <summary>
+    ''' Closing without OK (Cancel, or the window's close box) takes back the tab's equipment-type flag.
+    ''' </summary>
+    Private Sub UASettings_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        If Me.DialogResult <> DialogResult.OK Then uaParam.LanvezaEquip = origLanvezaEquip
     End Sub
     Private Sub btnDelete_Click(sender As Object, e As EventArgs) Handles btnDelete.Click
         Dim Response As Int32
