@@ -1576,7 +1576,7 @@ Public Class frmSelLoops
             If sSvr = "" Then
                 ' Root group nodes have no server and cannot be added.
                 moDragNode = Nothing
-            ElseIf (Strings.Left(strBuff, 14) = "OPC UA Servers") And Not IsNBSServer(Strings.Left(sSvr, 5)) Then
+            ElseIf (Strings.Left(strBuff, 14) = "OPC UA Servers") And Not IsNBSServer("OPCUA." & Strings.Left(sSvr, 5)) Then
                 If moDragNode.Nodes.Count > 0 Then
                     moDragNode = Nothing
                 End If
@@ -2747,8 +2747,12 @@ Public Class frmSelLoops
         Dim sizePdf As Size = New Size(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height)
 
         'Capture an image of the screen that includes the menu and status bars.  Finished screen will remove them.
+        If memImage IsNot Nothing Then memImage.Dispose()
         memImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height, gPdf)
-        Graphics.FromImage(memImage).CopyFromScreen(pointSourcePdf.X, pointSourcePdf.Y, 0, 0, sizePdf)
+        Using gImg As Graphics = Graphics.FromImage(memImage)
+            gImg.CopyFromScreen(pointSourcePdf.X, pointSourcePdf.Y, 0, 0, sizePdf)
+        End Using
+        gPdf.Dispose()
 
         My.Computer.Clipboard.SetImage(memImage)
     End Sub
@@ -2761,7 +2765,10 @@ Public Class frmSelLoops
 
         'Capture an image of the screen that includes the menu and status bars.  Finished screen will remove them.
         memImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height, gPdf)
-        Graphics.FromImage(memImage).CopyFromScreen(pointSourcePdf.X, pointSourcePdf.Y, 0, 0, sizePdf)
+        Using gImg As Graphics = Graphics.FromImage(memImage)
+            gImg.CopyFromScreen(pointSourcePdf.X, pointSourcePdf.Y, 0, 0, sizePdf)
+        End Using
+        gPdf.Dispose()
 
         'PRINT
         PD = New System.Drawing.Printing.PrintDocument()
