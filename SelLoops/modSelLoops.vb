@@ -21,7 +21,7 @@ Module ModSelLoops
             Dim FilePath As String = Application.StartupPath
             ' The match ignores case and is a substring test, so a name found inside a longer
             ' entry also counts; any read error returns False.
-            Dim ServerList As String = UCase(New StreamReader(FilePath & "\NBSServerList.txt").ReadToEnd())
+            Dim ServerList As String = UCase(File.ReadAllText(FilePath & "\NBSServerList.txt"))
             If InStr(ServerList, UCase(Servername)) > 0 Then
                 Return True
             End If
