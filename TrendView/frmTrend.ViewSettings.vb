@@ -238,6 +238,7 @@ Partial Public Class frmTrend
             View.ShowDialog()
 
             lsName = View.Viewname
+            View.Dispose()
             If IsViewnameUsed(lsName) Then
                 MsgBox(lsName & " is already used as a trend view name in this " & msDBType & ".  Please enter a unique name.", , "BioCommand Trend View")
             Else
@@ -534,8 +535,8 @@ Partial Public Class frmTrend
             Dim loRow As DataRow
             Dim loForm As frmSetup
             Dim lbAny As Boolean
-            loForm = New frmSetup(moErrLog)
             If mbReadOnly Then Exit Sub
+            loForm = New frmSetup(moErrLog)
 
             loForm.Color = miDispColor(Index)
             loForm.Format = msFormat(Index)
@@ -574,7 +575,10 @@ Partial Public Class frmTrend
 
             loForm.ShowDialog()
 
-            If loForm.Cancel Then Exit Sub
+            If loForm.Cancel Then
+                loForm.Dispose()
+                Exit Sub
+            End If
             mbLoopChanged = True
 
             miDispColor(Index) = loForm.Color
@@ -610,6 +614,7 @@ Partial Public Class frmTrend
                 End If
 
             End If
+            loForm.Dispose()
             SaveLoopSettingsToDB(Index)
 
             ' When no slot has a loop left, the graph settings row is removed too.
@@ -813,6 +818,7 @@ Partial Public Class frmTrend
                 moDB.DeleteDb(moTrend, "RecipeDatabase", "Trend")
             End If
         End If
+        miRecordID(8) = -1
 
     End Sub
 
