@@ -151,8 +151,7 @@ Partial Class frmTrend
         Me.txtViewEnd.SetBounds(560, 265, 40, 20)
         Me.HScrollBar1.SetBounds(61, 287, 535, 17)
         '
-        'Buttons along the bottom (frmTrend_Resize sets their Top, Left and Width; btnZmOut, whose Left it leaves, follows
-        'the right edge beneath btnZoom)
+        'Buttons along the bottom (frmTrend_Resize sets their Top, Left and Width)
         '
         Me.btnSingle.SetBounds(8, 315, 80, 24)
         Me.btnSummary.SetBounds(92, 315, 80, 24)
@@ -162,7 +161,6 @@ Partial Class frmTrend
         Me.cmbSpan.SetBounds(212, 315, 50, 21)
         Me.btnEvent.SetBounds(268, 315, 80, 24)
         Me.btnZmOut.SetBounds(352, 315, 80, 24)
-        Me.btnZmOut.Anchor = System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right
         Me.btnZoom.SetBounds(436, 315, 80, 24)
         Me.btnRead.SetBounds(520, 315, 80, 24)
         For Each loMode As System.Windows.Forms.Button In New System.Windows.Forms.Button() {Me.btnZoom, Me.btnRead}

@@ -304,9 +304,10 @@ Partial Public Class frmTrend
             btnSummary.Left = 8 + liMnBtnGap + 4
             lblSpan.Left = 8 + (liGapWidth * 2)
             cmbSpan.Left = 44 + (liGapWidth * 2)
-            ' Read, Zoom and Event are placed from the right edge, one, two and four button widths
-            ' in.
+            ' Read, Zoom, Zoom Out and Event are placed from the right edge, one, two, three and
+            ' four button widths in.
             btnZoom.Left = lnWidth - (liMnBtnGap + 4) * 2
+            btnZmOut.Left = lnWidth - (liMnBtnGap + 4) * 3
             btnEvent.Left = lnWidth - (liMnBtnGap + 4) * 4
             btnRead.Left = lnWidth - (liMnBtnGap + 4)
 
@@ -585,6 +586,7 @@ Partial Public Class frmTrend
         G.DrawPath(loPen, loPath)
         loPen.Dispose()
         loBrush.Dispose()
+        loPath.Dispose()
 
         'Add the number
         loFont = New Font("Arial", 8, FontStyle.Regular, GraphicsUnit.Pixel)
@@ -652,6 +654,7 @@ Partial Public Class frmTrend
         G.DrawPath(loPen, loPath)
         loPen.Dispose()
         loBrush.Dispose()
+        loPath.Dispose()
 
         'Add the number
         loFont = New Font("Arial", 8, FontStyle.Regular, GraphicsUnit.Pixel)
@@ -751,6 +754,7 @@ Partial Public Class frmTrend
             miAxisMode = miAxisMode + 1
             If miAxisMode >= 8 Then miAxisMode = 0
             If msLpNames(miAxisMode) <> "" Then
+                Call SaveGraphSettingsToDB()
                 Me.Refresh()
                 Exit Do
             ElseIf liStartAx = miAxisMode Then
