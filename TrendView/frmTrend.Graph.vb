@@ -446,6 +446,7 @@ Partial Public Class frmTrend
 						End If
 					End If
 				Catch ex As Exception
+					If Not moErrLog Is Nothing Then moErrLog.LogEvent(LogType.Error, LogTargets.File, "Error in frmTrend.Timer1_Tick - " & ex.ToString)
 				End Try
 
 			End If
