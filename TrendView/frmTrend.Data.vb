@@ -66,6 +66,7 @@ Partial Public Class frmTrend
                 End If
             Next
             sSql = sSql & ")"
+            sSql = sSql & " order by DataLog.Datetime"
 
             'sql all the datalog data for the date range and all the loopid selected in the trendview
             'and put them in table dtall
@@ -405,8 +406,8 @@ Partial Public Class frmTrend
 
             Next
             ' AppendGraph continues the live trace from these stored positions.
-            miLastX(Index) = nPixelX
-            milastY(Index) = nPixelY
+            miLastX(Index) = LastX
+            milastY(Index) = LastY
 
             DrawPen.Dispose()
 
@@ -516,8 +517,8 @@ Partial Public Class frmTrend
                     End If
                 End If
             Next
-            miLastX(Index) = nPixelX
-            milastY(Index) = nPixelY
+            miLastX(Index) = LastX
+            milastY(Index) = LastY
 
             DrawPen.Dispose()
 
@@ -740,10 +741,10 @@ Partial Public Class frmTrend
                     If IsNumeric(drRow("Output")) Then
                         dlRow.Output = drRow("Output")
                     End If
-                    If Not drRow("Mode") Is Nothing Then
+                    If Not IsDBNull(drRow("Mode")) Then
                         dlRow.Mode = drRow("Mode")
                     End If
-                    If Not drRow("Units") Is Nothing Then
+                    If Not IsDBNull(drRow("Units")) Then
                         dlRow.Units = drRow("Units")
                     End If
                     moDB.AddDb(dlRow, msDBName, "DataLog")
