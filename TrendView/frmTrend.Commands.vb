@@ -256,11 +256,15 @@ Partial Public Class frmTrend
 
         dlgEv.ShowDialog()
         ' Cancelling writes nothing.
-        If dlgEv.DialogResult = Windows.Forms.DialogResult.Cancel Then Exit Sub
+        If dlgEv.DialogResult = Windows.Forms.DialogResult.Cancel Then
+            dlgEv.Dispose()
+            Exit Sub
+        End If
 
         Dim oEvChg As DbSetup.UserDefinedEventLog
         oEvChg = New DbSetup.UserDefinedEventLog
         oEvChg.Comments = dlgEv.EventDescription
+        dlgEv.Dispose()
         dlgEv = Nothing
 
         ' The event is stamped with the current clock time, not the time picked on the graph.
@@ -292,11 +296,14 @@ Partial Public Class frmTrend
         Dim gForm As Graphics = Me.CreateGraphics()
         Dim gImage As Graphics
         Dim szImage As Size = New Size(Me.ClientSize.Width, iBottom - iTop + 1)
+        If memImage IsNot Nothing Then memImage.Dispose()
         memImage = New Bitmap(Me.ClientSize.Width, iBottom - iTop + 1, gForm)
         gImage = Graphics.FromImage(memImage)
         ' This copies whatever is on screen, so any window covering the area ends up in the image.
         gImage.CopyFromScreen(ptScreen.X, ptScreen.Y, 0, 0, szImage)
         My.Computer.Clipboard.SetImage(memImage)
+        gImage.Dispose()
+        gForm.Dispose()
 
     End Sub
 
@@ -308,7 +315,8 @@ Partial Public Class frmTrend
         Dim gForm As Graphics = Me.CreateGraphics()
         Dim gImage As Graphics
         Dim szImage As Size = New Size(Me.ClientSize.Width, iBottom - iTop + 1)
-        ' Kept in a field so PD_PrintPage can draw this capture.
+        ' Kept in a field so PD_PrintPage can draw this capture; the copy's image, which the clipboard may still
+        ' hold, is left to the next copy.
         memImage = New Bitmap(Me.ClientSize.Width, iBottom - iTop + 1, gForm)
         gImage = Graphics.FromImage(memImage)
         gImage.CopyFromScreen(ptScreen.X, ptScreen.Y, 0, 0, szImage)
@@ -320,6 +328,10 @@ Partial Public Class frmTrend
         PPD.UseEXDialog = True
         If PPD.ShowDialog() = Windows.Forms.DialogResult.OK Then PD.Print()
         PD.Dispose()
+        PPD.Dispose()
+        gImage.Dispose()
+        gForm.Dispose()
+        memImage.Dispose()
 
     End Sub
 
