@@ -114,8 +114,7 @@ Friend Class clsOPCClientConn
             ' A missing list file throws into the Catch and the connection fails. Membership means
             ' the first five characters of EquipName appear anywhere in the file, ignoring case,
             ' so a match inside a longer entry also counts.
-            Dim fsdReadFileServers As New System.IO.StreamReader(strTmp & "\NBSServerList.txt")
-            Dim strServerList As String = fsdReadFileServers.ReadToEnd()
+            Dim strServerList As String = System.IO.File.ReadAllText(strTmp & "\NBSServerList.txt")
             Dim szServer As Integer = InStr(UCase(strServerList), UCase(Left$(EquipName, 5)))
             If szServer > 0 Then
                 mbNBSServer = True

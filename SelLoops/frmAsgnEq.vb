@@ -770,10 +770,10 @@ Public Class frmAsgnEq
 
             Dim path As String = Application.StartupPath
 
-            Dim sr As New System.IO.StreamReader(path + "\NBSServerList.txt")
+            Dim ServerList As String = System.IO.File.ReadAllText(path + "\NBSServerList.txt")
             ' This is a case-insensitive substring test on the whole file, so a name matching any
             ' part of any entry counts.
-            If InStr(UCase(sr.ReadToEnd), UCase(Servername)) > 0 Then
+            If InStr(UCase(ServerList), UCase(Servername)) > 0 Then
                 Return True
             End If
 
