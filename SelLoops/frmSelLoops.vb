@@ -2781,6 +2781,8 @@ Public Class frmSelLoops
             PD.Print()
         End If
         PD.Dispose()
+        PPD.Dispose()
+        memImage.Dispose()
     End Sub
 
     Private Sub btnCls_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCls.Click
