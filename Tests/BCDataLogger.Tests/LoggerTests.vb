@@ -11,6 +11,7 @@ Public Class LoggerTests
         Using b As New Batch()
             Plant.Write("BF320.Loop1.PGain", 1.5)
             Plant.Write("BF320.Loop1.DeadBand", 0.25)
+            Batch.Item("BF_1.pH.Units").ItemValue = Nothing
             b.Start()
             Batch.Until(Function() b.Value(1, "Quality") = "Good" And b.Value(3, "Quality") = "Good" And b.Value(8, "Quality") = "Good")
             ' DA loop (14 items), UA loop (5 items) and the UA controller's loop (14 items) each get their own server values.
@@ -26,6 +27,7 @@ Public Class LoggerTests
             Dim times As Date() = b.Rows("DataLog").Where(Function(r) r("LoopID") = 1).Select(Function(r) CDate(r("Datetime"))).OrderBy(Function(t) t).ToArray()
             Dim gap As Double = (times.Last() - times(1)).TotalSeconds / (times.Length - 2)
             Assert.InRange(gap, 3.0, 5.5)
+            Assert.Contains(b.Rows("DataLog"), Function(r) r("LoopID") = 2)
             Assert.Contains(b.Rows("DataLog"), Function(r) r("LoopID") = 3 AndAlso r("PV") = 30.5)
             Assert.Contains(b.Rows("DataLog"), Function(r) r("LoopID") = 8 AndAlso r("PV") = 30.5 AndAlso r("Mode") = "Auto" AndAlso r("ControlMode") = 1 AndAlso
                                                            r("Proportional") = 1.5 AndAlso r("DeadBand") = 0.25 AndAlso r("SPH") = 100)
@@ -71,11 +73,13 @@ Public Class LoggerTests
     Public Sub RunsTheBatchProgramEachCycle()
         ' 1 PV of loop 1; 2 constant 2; 3 = 1 * 2; 4 limit 3 to [0, 50]; 5 UserLp Calc1 = 4; 6 totaliser of 2 at rate 3
         ' (adds 1 a cycle); 7 UserLp Calc2 = 6; 8 script: Input1 + count of runs; 9 SetPt of loop 2 = 8;
-        ' 10 script that does not compile; 11 UserLp Calc3 = 10.
+        ' 10 script that does not compile; 11 UserLp Calc3 = 10; 12 PWM with a period of 0, whose Mod divides by zero;
+        ' 13 PGain of loop 3 = 12.
         Using b As New Batch({P("Input", 1, "PV", "", 0, 0), P("Input", Nothing, "2", "", 0, 0), P("Mult", Nothing, "", "", 1, 2), P("Limit", Nothing, "50", "0", 3, 0),
                               P("UserLp", 5, "", "", 4, 0), P("Total", Nothing, "3", "", 2, 0), P("UserLp", 6, "", "", 6, 0),
                               P("VB", Nothing, "", "", 2, 0, "Statics(0) += 1 : Return Inputs(0) + Statics(0)"), P("SetPt", 2, "", "", 8, 0),
-                              P("VB", Nothing, "", "", 0, 0, "Return Inputs(0) +"), P("UserLp", 7, "", "", 10, 0)})
+                              P("VB", Nothing, "", "", 0, 0, "Return Inputs(0) +"), P("UserLp", 7, "", "", 10, 0), P("PWM", Nothing, "0", "0", 0, 0),
+                              P("PGain", 3, "", "", 12, 0)})
             b.Start()
             Batch.Until(Function() b.Value(5, "PV") = 50 And b.Value(6, "PV") >= 2)
             Assert.Equal("Calc", b.Value(5, "Mode"))
@@ -85,6 +89,7 @@ Public Class LoggerTests
             Batch.Until(Function() Batch.Item("BF_1.pH.SP").ItemValue = total + 3, 20)
             Assert.Equal({"Calc", "Bad"}, {b.Value(7, "Mode"), b.Value(7, "Quality")})
             Assert.Contains("Script does not compile", File.ReadAllText(b.Log))
+            Assert.Contains("Error in BatchDataLogger.EvalProgElement - System.DivideByZeroException", File.ReadAllText(b.Log))
         End Using
     End Sub
 
