@@ -90,18 +90,39 @@ Public Class TrendViewTests
         Assert.Equal(Color.Green.ToArgb(), Member(Of Button)(f, "btnLp3").BackColor.ToArgb())
         Assert.Equal({2.0F, 14.0F}, {Member(Of Single())(f, "mfDispLow")(3), Member(Of Single())(f, "mfDispHigh")(3)})
         Assert.Equal("0.00", Member(Of String())(f, "msFormat")(3))
+
+        ' Clearing the only pen removes the view's settings row; with the pen set up again, a settings change writes a new one.
+        Using Answer(Sub(s)
+                         Member(Of ComboBox)(s, "cmbLoops").SelectedIndex = 0
+                         Member(Of Button)(s, "btnOK").PerformClick()
+                     End Sub,
+                     Sub(s)
+                         Member(Of ComboBox)(s, "cmbLoops").SelectedItem = "pH"
+                         Member(Of Button)(s, "btnOK").PerformClick()
+                     End Sub)
+            Member(Of Button)(f, "btnLp3").PerformClick()
+            Member(Of Button)(f, "btnLp3").PerformClick()
+        End Using
+        Member(Of Button)(f, "btnSummary").PerformClick()
+        Dim rows As New DataTable
+        Db.GetDb(False, rows, "TrendPens", "Trend")
+        Assert.Single(rows.Select("TrendID = 2 AND TrendPOS = 8"))
         f.Dispose()
     End Sub
 
     <Fact>
     Public Sub AUserEventIsWrittenWithADataLogSnapshotAndShowsOnTheTrend()
         Dim t0 As Date = MakeBatch("TrendEvent")
-        Dim f As New TrendView.frmTrend("TrendEvent", "Batch", 1, Status(42.5F), Log)
+        ' A loop whose Units item gave no value has a null Units in the status table.
+        Dim stat As DataTable = Status(42.5F)
+        stat.Rows(0)("Units") = DBNull.Value
+        Dim f As New TrendView.frmTrend("TrendEvent", "Batch", 1, stat, Log)
         ShowAndPump(f)
         Using Answer(Sub(d)
                          Member(Of TextBox)(d, "txtDesc").Text = "Inoculated"
                          Member(Of Button)(d, "btnOK").PerformClick()
-                     End Sub)
+                     End Sub,
+                     Sub(m) m.Close())
             Member(Of Button)(f, "btnEvent").PerformClick()
         End Using
 
