@@ -41,6 +41,18 @@ Public Class ServerListTests
                 Assert.Equal(1, list.Count())
                 Assert.Equal({"opc.tcp://127.0.0.1:4840", "None"}, {list.Items().Single().EndPointUrl, list.Items().Single().SecurityPolicy})
 
+                ' Another tab, then Cancel: the server stays a third-party one that Edit may open.
+                lst.SelectedIndex = 0
+                Answering(Function(f)
+                              If Not TypeOf f Is UASettings Then Return False
+                              Member(Of TabControl)(f, "tabEqType").SelectedIndex = 0
+                              Member(Of Button)(f, "BtnCancel").PerformClick()
+                              Return True
+                          End Function, Sub() Member(Of Button)(frm, "btnEdit").PerformClick())
+                lst.SelectedIndex = -1
+                lst.SelectedIndex = 0
+                Assert.True(Member(Of Button)(frm, "btnEdit").Visible)
+
                 lst.SelectedIndex = 0
                 Dim asked As List(Of String) = Answering(Reply(DialogResult.OK), Sub() Member(Of Button)(frm, "btnRmv").PerformClick())
                 Assert.Single(asked)
