@@ -1,4 +1,4 @@
-''' <summary>Job 12: frmAsgnEq moves a recipe's loops to other equipment of the simulated OPC DA server.</summary>
+''' <summary>frmAsgnEq moves a recipe's loops to other equipment of the simulated OPC DA server.</summary>
 Public Class AsgnEqTests
 
     ''' <summary>A recipe with these loops on the controller, as frmSelLoops adds them.</summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 11: frmSelLoops configures the loops of a recipe or a batch from the simulated OPC DA server
+''' frmSelLoops configures the loops of a recipe or a batch from the simulated OPC DA server
 ''' (stubs/OPCDA.NET, "NBS.R320TCP.1", named in NBSServerList.txt).
 ''' </summary>
 Public Class SelLoopsTests

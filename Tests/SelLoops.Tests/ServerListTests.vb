@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 13: frmSvrMgr and UASettings keep the OPC UA server list in C:\BioCommand\OPCUASvrList.xml; Test connects
+''' frmSvrMgr and UASettings keep the OPC UA server list in C:\BioCommand\OPCUASvrList.xml; Test connects
 ''' to the simulated OPC UA server (stubs/Opc.Ua, opc.tcp://localhost:4840).
 ''' </summary>
 Public Class ServerListTests
