@@ -2741,34 +2741,34 @@ Public Class frmSelLoops
     ''' too. The status strip height is cut from the bottom.
     ''' </summary>
     Private Sub btnCpy_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCpy.Click
-        Dim pointSourcePdf As Point = New Point(0, 0)
-        pointSourcePdf = PointToScreen(pointSourcePdf)
-        Dim gPdf As Graphics = CreateGraphics()
-        Dim sizePdf As Size = New Size(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height)
+        Dim pointSource As Point = New Point(0, 0)
+        pointSource = PointToScreen(pointSource)
+        Dim gForm As Graphics = CreateGraphics()
+        Dim sizeImage As Size = New Size(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height)
 
         'Capture an image of the screen that includes the menu and status bars.  Finished screen will remove them.
         If memImage IsNot Nothing Then memImage.Dispose()
-        memImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height, gPdf)
+        memImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height, gForm)
         Using gImg As Graphics = Graphics.FromImage(memImage)
-            gImg.CopyFromScreen(pointSourcePdf.X, pointSourcePdf.Y, 0, 0, sizePdf)
+            gImg.CopyFromScreen(pointSource.X, pointSource.Y, 0, 0, sizeImage)
         End Using
-        gPdf.Dispose()
+        gForm.Dispose()
 
         My.Computer.Clipboard.SetImage(memImage)
     End Sub
 
     Private Sub btnPrt_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnPrt.Click
-        Dim pointSourcePdf As Point = New Point(0, 0)
-        pointSourcePdf = PointToScreen(pointSourcePdf)
-        Dim gPdf As Graphics = CreateGraphics()
-        Dim sizePdf As Size = New Size(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height)
+        Dim pointSource As Point = New Point(0, 0)
+        pointSource = PointToScreen(pointSource)
+        Dim gForm As Graphics = CreateGraphics()
+        Dim sizeImage As Size = New Size(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height)
 
         'Capture an image of the screen that includes the menu and status bars.  Finished screen will remove them.
-        memImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height, gPdf)
+        memImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height, gForm)
         Using gImg As Graphics = Graphics.FromImage(memImage)
-            gImg.CopyFromScreen(pointSourcePdf.X, pointSourcePdf.Y, 0, 0, sizePdf)
+            gImg.CopyFromScreen(pointSource.X, pointSource.Y, 0, 0, sizeImage)
         End Using
-        gPdf.Dispose()
+        gForm.Dispose()
 
         'PRINT
         PD = New System.Drawing.Printing.PrintDocument()
