@@ -671,10 +671,9 @@ Public Class clsBatchDataLogger
         Dim tpLoops As DbSetup.Loops
         Dim DRs() As DataRow
         Dim EqID As Integer
-        Dim OpcServer, OPCPath, OPCChan As String
+        Dim OpcServer As String
         Dim EqName, UCEqName As String
         Dim cnx As clsOPCClientConn
-        Dim colpos As Integer
 
         Try
             dt = New DataTable
@@ -697,26 +696,8 @@ Public Class clsBatchDataLogger
                                     cnx = moServers(OpcServer)
                                 Else
                                     ' One connection serves all equipment that shares an OPCServer
-                                    ' string. An "opc.tcp" address passes the equipment name.
-                                    ' Otherwise "host\server" is split at the first backslash, and
-                                    ' a string without a host part connects as LOCAL. For example,
-                                    ' "PC1\Srv.1" gives host "PC1" and server "Srv.1".
-                                    If Left(OpcServer, 7) = "opc.tcp" Then
-                                        cnx = New clsOPCClientConn(OpcServer, msDBName, Me, EqName, moDB)
-                                    Else
-                                        colpos = InStr(OpcServer, "\")
-                                        If colpos > 1 Then
-                                            OPCPath = Left(OpcServer, colpos - 1)
-                                            OPCChan = Right(OpcServer, Len(OpcServer) - colpos)
-                                        Else
-                                            OPCPath = ""
-                                        End If
-                                        If OPCPath = "" Then
-                                            cnx = New clsOPCClientConn("LOCAL", OpcServer, msDBName, Me)
-                                        Else
-                                            cnx = New clsOPCClientConn(OPCPath, OPCChan, msDBName, Me)
-                                        End If
-                                    End If
+                                    ' string.
+                                    cnx = NewServerConn(OpcServer, EqName)
                                     moServers.Add(OpcServer, cnx)
                                     ' Each new connection is followed by a 6 s pause, so setup
                                     ' takes 6 s longer per distinct server.
@@ -2127,7 +2108,10 @@ Public Class clsBatchDataLogger
     End Function
 
     Private Function NewServerConn(ByVal OpcServer As String, ByVal EqName As String) As clsOPCClientConn
-        ' The connection kind follows the OPCServer string, as in SetupOPCConnections.
+        ' The connection kind follows the OPCServer string. An "opc.tcp" address passes the
+        ' equipment name. Otherwise "host\server" is split at the first backslash, and a string
+        ' without a host part connects as LOCAL. For example, "PC1\Srv.1" gives host "PC1" and
+        ' server "Srv.1".
         If Left(OpcServer, 7) = "opc.tcp" Then Return New clsOPCClientConn(OpcServer, msDBName, Me, EqName, moDB)
         Dim colpos As Integer = InStr(OpcServer, "\")
         If colpos > 1 Then Return New clsOPCClientConn(Left(OpcServer, colpos - 1), Right(OpcServer, Len(OpcServer) - colpos), msDBName, Me)
