@@ -547,7 +547,7 @@ namespace EvreRen.OPC.Client.UA
 
         public bool Read(string name, out ItemData value, bool suppressError = false)
         {
-            value = new ItemData();
+            value = new ItemData { Name = name };
             try
             {
                 if (session != null && session.Connected)
@@ -619,7 +619,7 @@ namespace EvreRen.OPC.Client.UA
                     {
                         if (!dynamicValuesCache.TryAdd(names[i], values[i]))
                         {
-                            dynamicValuesCache.TryUpdate(names[i], values[i], values[i]);
+                            dynamicValuesCache.TryUpdate(names[i], values[i], dynamicValuesCache[names[i]]);
                         }
                     }
                 }
@@ -807,8 +807,8 @@ namespace EvreRen.OPC.Client.UA
                     var nodesToWrite = new WriteValueCollection();
                     var valueToWrite = new WriteValue { NodeId = new NodeId(CreateNodeName(name)), AttributeId = Attributes.Value, Value = new DataValue(new Variant(value)) };
                     nodesToWrite.Add(valueToWrite);
-                    session.Write(null, nodesToWrite, out _, out _);
-                    return true;
+                    session.Write(null, nodesToWrite, out var results, out _);
+                    return StatusCode.IsGood(results[0]);
                 }
                 else
                 {
@@ -837,10 +837,10 @@ namespace EvreRen.OPC.Client.UA
                         nodesToWrite.Add(valueToWrite);
                     }
 
-                    var response = session.Write(null, nodesToWrite, out _, out _);
+                    var response = session.Write(null, nodesToWrite, out var results, out _);
 
                     Logger.Info($"Write multiple items '{ClientRequestHandle}' '{string.Join(", ", names)}' operation completed, response:{response}");
-                    return true;
+                    return results.All(StatusCode.IsGood);
                 }
                 else
                 {

@@ -52,6 +52,15 @@ namespace EvreRen.OPC.Client.Tests
             Assert.True(client.Write(new[] { "Objects/BF_1/Temp/PGain", "Objects/BF_1/Temp/DeadBand" }, new object[] { 2.25, 0.75 }));
             client.ReadValues(new[] { "Objects/BF_1/Temp/PGain", "Objects/BF_1/Temp/DeadBand" }, out values);
             Assert.Equal(new object[] { 2.25, 0.75 }, values);
+            // The server refuses a PV: a write that includes it fails.
+            Assert.False(client.Write("Objects/BF_1/Temp/PV", 1.0));
+            Assert.False(client.Write(new[] { "Objects/BF_1/Temp/DeadBand", "Objects/BF_1/Temp/PV" }, new object[] { 0.5, 1.0 }));
+            // A second load of the dynamic values replaces the first.
+            Assert.True(client.LoadDynamicValuesCache(new List<string> { "Objects/BF_1/Temp/SP" }));
+            Assert.True(client.Write("Objects/BF_1/Temp/SP", 36.0));
+            Assert.True(client.LoadDynamicValuesCache(new List<string> { "Objects/BF_1/Temp/SP" }));
+            Assert.True(client.GetProperties("Objects/BF_1/Temp/SP", out var properties, PropertyValues.Dynamic));
+            Assert.Equal(36.0, properties.Single(p => p.ID == PropertyID.Value).Value);
 
             var pv = client.CreateVariable("Objects/BF_1/Temp/PV");
             var changes = new List<double>();
@@ -60,6 +69,12 @@ namespace EvreRen.OPC.Client.Tests
             client.Start();
             Assert.True(WaitFor(() => { lock (changes) return changes.Count >= 2 && changes.Last() > 0; }));
             client.Stop();
+            // A read of the subscription's values refreshes each variable.
+            var setpoint = client.CreateVariable("Objects/BF_1/Temp/SP");
+            client.AddVariable(setpoint);
+            Assert.True(client.Write("Objects/BF_1/Temp/SP", 35.0));
+            client.ReadSubscriptionValues(null);
+            Assert.Equal(35.0, setpoint.Value);
 
             client.ReadHistory(pv, DateTime.UtcNow.AddMinutes(-5), null, false);
             Assert.True(WaitFor(() => pv.HistoryLoaded));
