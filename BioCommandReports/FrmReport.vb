@@ -266,18 +266,17 @@ Public Class FrmReport
             Dim textObjectTitle As CrystalDecisions.CrystalReports.Engine.TextObject
             Dim query As String
             batch.BatchName = CType(ComboBoxBatchName.SelectedValue, String)
-            ' The comparison is made on the date's text, so it matches only when the current
-            ' culture writes dates as month/day/year with AM/PM, as the parameterless constructor
-            ' sets up. When it matches, only the start bound is applied.
-            If dataLog.UserEndTime.ToString = "1/1/1753 12:00:00 AM" Then
+            ' With no end time only the start bound is applied.
+            If dataLog.UserEndTime = DataLogFrm.NoEndTime Then
                 query = " Select [Datetime],AliasName,[Proportional],[Integral],[Derivative],[DeadBand],[Totalizer]" &
-                " From DataLog, Loops Where DataLog.LoopID = Loops.LoopID and DataLog.Datetime > '" + dataLog.UserStartTime.ToString + "'"
+                " From DataLog, Loops Where DataLog.LoopID = Loops.LoopID and DataLog.Datetime > '" + dataLog.UserStartTime.ToString("s") + "'"
             Else
                 ' Both bounds are strict, so rows stamped exactly at the start or end time are
-                ' left out. The dates are inserted as text in the current culture's format.
+                ' left out. The dates are inserted as sortable (ISO 8601) text, which SQL Server reads
+                ' the same in any language.
                 query = " Select [Datetime],AliasName,[Proportional],[Integral],[Derivative],[DeadBand],[Totalizer]" &
-                " From DataLog, Loops Where DataLog.LoopID = Loops.LoopID and DataLog.Datetime < '" + dataLog.UserEndTime.ToString +
-                "' and DataLog.Datetime > '" + dataLog.UserStartTime.ToString + "'"
+                " From DataLog, Loops Where DataLog.LoopID = Loops.LoopID and DataLog.Datetime < '" + dataLog.UserEndTime.ToString("s") +
+                "' and DataLog.Datetime > '" + dataLog.UserStartTime.ToString("s") + "'"
             End If
             db.GetDb(query, dt, batch.BatchName)
 
@@ -307,15 +306,13 @@ Public Class FrmReport
             Dim textObjectTitle As CrystalDecisions.CrystalReports.Engine.TextObject
             Dim query As String
             batch.BatchName = CType(ComboBoxBatchName.SelectedValue, String)
-            ' The comparison is made on text and depends on the current culture, in the same way
-            ' as in DisplayAllLoopParameter.
-            If dataLog.UserEndTime.ToString = "1/1/1753 12:00:00 AM" Then
+            If dataLog.UserEndTime = DataLogFrm.NoEndTime Then
                 query = " Select [Datetime],AliasName,[Setpoint],[PV],[Output],[Mode],[Units]" &
-                " From DataLog, Loops Where DataLog.LoopID = Loops.LoopID and DataLog.Datetime > '" + dataLog.UserStartTime.ToString + "'"
+                " From DataLog, Loops Where DataLog.LoopID = Loops.LoopID and DataLog.Datetime > '" + dataLog.UserStartTime.ToString("s") + "'"
             Else
                 query = " Select [Datetime],AliasName,[Setpoint],[PV],[Output],[Mode],[Units]" &
-                " From DataLog, Loops Where DataLog.LoopID = Loops.LoopID and DataLog.Datetime < '" + dataLog.UserEndTime.ToString +
-                    "' and DataLog.Datetime > '" + dataLog.UserStartTime.ToString + "'"
+                " From DataLog, Loops Where DataLog.LoopID = Loops.LoopID and DataLog.Datetime < '" + dataLog.UserEndTime.ToString("s") +
+                    "' and DataLog.Datetime > '" + dataLog.UserStartTime.ToString("s") + "'"
             End If
             db.GetDb(query, dt, batch.BatchName)
 

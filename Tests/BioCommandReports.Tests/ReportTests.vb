@@ -33,6 +33,22 @@ Public Class ReportTests
         Next
         Assert.DoesNotContain("Temp 37 33", report)
         f.Dispose()
+
+        ' Made with the caller's culture on a thread that writes dates day first, with no end time: every row.
+        Dim caller As Globalization.CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            f = Open("RptRunning", Thread.CurrentThread.CurrentCulture)
+            Answer(Sub(s) Member(Of Button)(s, "ButtonOK").PerformClick())
+            Member(Of Button)(f, "ButtonDisplayReport").PerformClick()
+            report = Shown(f)
+            Assert.Contains("EndTime: Batch Running", report)
+            Assert.Contains("Temp 37 33", report)
+            Assert.Contains("Temp 5 60 0 0,5 300", report)
+            f.Dispose()
+        Finally
+            Thread.CurrentThread.CurrentCulture = caller
+        End Try
     End Sub
 
     <Fact>
@@ -142,9 +158,9 @@ Public Class ReportTests
         Return dt.Select(column & " = '" & value & "'").FirstOrDefault()
     End Function
 
-    ''' <summary>The program's main form, shown, with the batch chosen.</summary>
-    Private Shared Function Open(batch As String) As FrmReport
-        Dim f As New FrmReport
+    ''' <summary>The program's main form, made with the caller's culture when one is given, shown, with the batch chosen.</summary>
+    Private Shared Function Open(batch As String, Optional culture As Globalization.CultureInfo = Nothing) As FrmReport
+        Dim f As FrmReport = If(culture Is Nothing, New FrmReport, New FrmReport(culture, New GlobalVariables.GlobalVar))
         f.Show()
         Pump(1000)
         Member(Of ComboBox)(f, "ComboBoxBatchName").SelectedValue = batch
