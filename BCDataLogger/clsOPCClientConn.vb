@@ -876,7 +876,7 @@ Friend Class clsOPCClientConn
         Dim ItemRes() As OPCDA.NET.OPCItemResult
 
         If LoopID < 1 Then Return False
-        If moSDGroup Is Nothing Then Return False
+        If moSDGroup Is Nothing And Not mbOPCUA Then Return False
         If moSDHandles Is Nothing Then Return False
 
         If mbOPCUA = True Then
@@ -2184,7 +2184,8 @@ Friend Class clsOPCClientConn
         If moSDHandles Is Nothing Then Return (False)
         Try
             If mbOPCUA = True Then
-                If Not moSDChgs Is Nothing Then
+                ' As for OPC DA, only loops registered through AddLoopSDItem can be queued.
+                If Not moSDChgs Is Nothing AndAlso uaShutDnItems.ContainsKey(LoopID) Then
                     If moSDChgs.ContainsKey(LoopID) Then
                         moSDChgs.Item(LoopID) = NewSD
                     Else
@@ -2267,7 +2268,7 @@ Friend Class clsOPCClientConn
         Dim iNumItems As Integer
         Dim x As Integer = 0
 
-        If moSDGroup Is Nothing Then Return False
+        If moSDGroup Is Nothing And Not mbOPCUA Then Return False
         If moSDHandles Is Nothing Then Return (False)
         If moSDChgs Is Nothing Then Return (False)
 

@@ -42,10 +42,11 @@ Public Class LoggerTests
             b.Logger.SendInitialSetpoints()
             Assert.Equal(37.0, Batch.Item("BF_1.Temp.SP").ItemValue)
 
-            b.Logger.ChangeShutdown(1, True)
+            ' The UA connections, where loop 1 has no shutdown item, take no request and report no failure.
+            Assert.True(b.Logger.ChangeShutdown(1, True))
             Assert.True(CBool(Batch.Item("BF_1.Temp.Shutdown").ItemValue))
             Assert.True(b.Rows("Loops").Single(Function(r) r("LoopID") = 1)("LoopShutdown"))
-            ' The shutdown request is queued on every connection; the UA one must still write setpoints after it.
+            ' The UA connection must still write setpoints after it.
             Assert.True(b.Logger.ChangeSetpoint(3, 25))
             Assert.Equal(25.0, Batch.Item("BF_2.Temp.SP").ItemValue)
             b.Logger.ChangePGain(1, 2.5)
